@@ -164,9 +164,72 @@ Public Class SchoolData
     End Sub
 
     '----------------------------------------------------------------------------
+    ''' <summary>
+    ''' Saves this school under the state, city and district its names give; the city and the
+    ''' district are looked for within that state. Successmessage or Errormessage says how it went.
+    ''' </summary>
     Public Sub SaveSchoolInfo()
-
-
+        Try
+            Dim connString As String = System.Configuration.ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
+            Using conn As New SqlConnection(connString)
+                Dim strFindSQL As String = <![CDATA[
+                    SELECT (SELECT MIN(StateID) FROM States WHERE Statename=@Statename) AS StateID,
+                    (SELECT MIN(CityID) FROM Cities WHERE Cityname=@Cityname AND StateID=(SELECT MIN(StateID) FROM States WHERE Statename=@Statename)) AS CityID,
+                    (SELECT MIN(DistrictID) FROM SchoolDistricts WHERE Districtname=@Districtname AND StateID=(SELECT MIN(StateID) FROM States WHERE Statename=@Statename)) AS DistrictID
+                    ]]>.Value
+                Dim strSaveSQL As String = <![CDATA[
+                    INSERT INTO Schools(Schoolname, StateID, CityID, SchoolDistrictID) VALUES(@Schoolname, @StateID, @CityID, @SchoolDistrictID)
+                    ]]>.Value
+                Dim strMissing As String = ""
+                Using cmd = New SqlCommand()
+                    cmd.Connection = conn
+                    With cmd
+                        .Connection.Open()
+                        .CommandText = strFindSQL
+                        .Parameters.AddWithValue("@Statename", If(Me.SchoolState.Statename, ""))
+                        .Parameters.AddWithValue("@Cityname", If(Me.SchoolCity.Cityname, ""))
+                        .Parameters.AddWithValue("@Districtname", If(Me.SchoolDistrict.SchoolDistrictname, ""))
+                        Using dr As SqlDataReader = cmd.ExecuteReader()
+                            If dr.Read() Then
+                                If IsDBNull(dr("StateID")) Then
+                                    strMissing &= $" state '{Me.SchoolState.Statename}'"
+                                Else
+                                    Me.SchoolState.StateID = Integer.Parse(dr("StateID"))
+                                End If
+                                If IsDBNull(dr("CityID")) Then
+                                    strMissing &= $" city '{Me.SchoolCity.Cityname}'"
+                                Else
+                                    Me.SchoolCity.CityID = Integer.Parse(dr("CityID"))
+                                End If
+                                If IsDBNull(dr("DistrictID")) Then
+                                    strMissing &= $" district '{Me.SchoolDistrict.SchoolDistrictname}'"
+                                Else
+                                    Me.SchoolDistrict.SchoolDistrictID = Integer.Parse(dr("DistrictID"))
+                                End If
+                            End If
+                        End Using
+                    End With
+                End Using
+                If strMissing <> "" Then
+                    Me.Errormessage = $"School '{Me.Schoolname}' not saved, not found:{strMissing}"
+                    Exit Sub
+                End If
+                Using cmd = New SqlCommand()
+                    cmd.Connection = conn
+                    With cmd
+                        .CommandText = strSaveSQL
+                        .Parameters.AddWithValue("@Schoolname", Me.Schoolname)
+                        .Parameters.AddWithValue("@StateID", Me.SchoolState.StateID)
+                        .Parameters.AddWithValue("@CityID", Me.SchoolCity.CityID)
+                        .Parameters.AddWithValue("@SchoolDistrictID", Me.SchoolDistrict.SchoolDistrictID)
+                        .ExecuteNonQuery()
+                    End With
+                End Using
+                Me.Successmessage = $"School '{Me.Schoolname}' saved"
+            End Using
+        Catch ex As Exception
+            Me.Errormessage = $"School '{Me.Schoolname}' could not be saved"
+        End Try
     End Sub
 End Class
 

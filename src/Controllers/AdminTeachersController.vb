@@ -197,8 +197,8 @@ Namespace Controllers
                         Directory.CreateDirectory(Server.MapPath("~/Content/Uploads"))
                     End If
                     If allowedExtensions.Contains(fileExtension) Then
-                        If File.Exists(fileLocation) Then
-                            File.Delete(fileLocation)
+                        If System.IO.File.Exists(fileLocation) Then
+                            System.IO.File.Delete(fileLocation)
                         End If
                         Request.Files("FileUpload1").SaveAs(fileLocation)
                         If fileExtension = ".csv" Then

@@ -260,6 +260,15 @@ Public Class QuestionBankController
             Return RedirectToAction("Index", "Home")
         End If
     End Function
+    ' GET: /QuestionBank/NewList
+    ' BulkUploadQAs comes here after an upload: the teacher's question list
+    Function NewList() As ActionResult
+        If ATeacherLoggedIn() Then
+            Return RedirectToAction("Index")
+        Else
+            Return RedirectToAction("Index", "Home")
+        End If
+    End Function
     Function BulkUploadQAs() As ActionResult
         If ATeacherLoggedIn() Then
             Return View()
@@ -322,9 +331,9 @@ Public Class QuestionBankController
                 End If
                 'Now check if the file has the specific valid format
                 If allowedExtensions.Contains(fileExtension) Then
-                    If File.Exists(fileLocation) Then
+                    If System.IO.File.Exists(fileLocation) Then
                         'If File already exist in location, then delete the existing file first, and then put the new uploaded file
-                        File.Delete(fileLocation)
+                        System.IO.File.Delete(fileLocation)
                     End If
                     Request.Files("FileUpload1").SaveAs(fileLocation)
                     If fileExtension = ".csv" Then

@@ -19,6 +19,48 @@ Namespace Controllers
         End Function
 
 
+        '
+        ' GET: /Teachers/Firsttime
+        'The teacher's first page after logging in
+        Function Firsttime() As ActionResult
+            If ATeacherLoggedIn() Then
+                ViewBag.Teachername = GetTeacherName()
+                Return View()
+            Else
+                Return RedirectToAction("Index", "Home")
+            End If
+        End Function
+
+        '
+        ' GET: /Teachers/CreateStudentAccount
+        'The administrator adds one student account (AdminStudents and AdminSchools AddStudent lead here)
+        Function CreateStudentAccount() As ActionResult
+            If AnAdminLoggedIn() Then
+                Dim objAccount As New CreateAccountData
+                objAccount.LoadSchoolsList()
+                Return View(objAccount)
+            Else
+                Session("For") = "ADMINISTRATORS"
+                TempData("LoginPageFor") = Session("For")
+                Return RedirectToAction("Index", "Login")
+            End If
+        End Function
+
+        '
+        ' POST: /Teachers/CreateStudentAccount
+        <HttpPost()>
+        Function CreateStudentAccount(ByVal objAccount As CreateAccountData) As ActionResult
+            If AnAdminLoggedIn() Then
+                Dim strStatus As String = ""
+                objAccount.CreateStudentAccount(strStatus)
+                ViewBag.StatusMessage = strStatus
+                objAccount.LoadSchoolsList()
+                Return View(objAccount)
+            Else
+                Return RedirectToAction("Index", "Home")
+            End If
+        End Function
+
 #Region "MY PROFILE"
 
         '

@@ -247,9 +247,9 @@ Public Class TeachersStudentsController
                     'Yes
                     'Save the uploaded object
                     'Has a file of the same name already been uploaded?
-                    If File.Exists(strFilename) Then
+                    If System.IO.File.Exists(strFilename) Then
                         'Yes so delete the file
-                        File.Delete(strFilename)
+                        System.IO.File.Delete(strFilename)
                     End If
                     'Save file
                     Request.Files("FileUpload1").SaveAs(strFilename)

@@ -1,0 +1,1 @@
+<%@ Application Inherits="StudentsAssessment.MvcApplication" Language="C#" %>

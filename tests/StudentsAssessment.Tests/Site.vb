@@ -1,0 +1,118 @@
+Imports System.Net
+
+''' <summary>
+''' A browser on the running site (SITE_URL, default http://127.0.0.1:8080): keeps its cookies,
+''' follows redirects, posts forms. Each test makes its own users and data through the pages.
+''' </summary>
+Public Class Browser
+    Private ReadOnly client As HttpClient
+    ''' <summary>The address of the last page, after redirects.</summary>
+    Public Property Url As String
+
+    Public Shared ReadOnly Property Root As String = If(Environment.GetEnvironmentVariable("SITE_URL"), "http://127.0.0.1:8080").TrimEnd("/"c)
+
+    Public Sub New()
+        client = New HttpClient(New HttpClientHandler With {.CookieContainer = New CookieContainer(), .AllowAutoRedirect = True}) With {
+            .BaseAddress = New Uri(Root), .Timeout = TimeSpan.FromMinutes(3)}
+    End Sub
+
+    Public Async Function [Get](path As String) As Task(Of String)
+        Return Await Read(Await client.GetAsync(path))
+    End Function
+
+    ''' <summary>Posts the fields as a form (name, value, name, value, ...).</summary>
+    Public Async Function Post(path As String, ParamArray fields As String()) As Task(Of String)
+        Dim pairs As New List(Of KeyValuePair(Of String, String))
+        For i = 0 To fields.Length - 2 Step 2
+            pairs.Add(New KeyValuePair(Of String, String)(fields(i), fields(i + 1)))
+        Next
+        Return Await Read(Await client.PostAsync(path, New FormUrlEncodedContent(pairs)))
+    End Function
+
+    ''' <summary>Posts one file as FileUpload1, as the upload pages do.</summary>
+    Public Async Function Upload(path As String, fileName As String, content As String) As Task(Of String)
+        Dim form As New MultipartFormDataContent()
+        form.Add(New StringContent(content), "FileUpload1", fileName)
+        Return Await Read(Await client.PostAsync(path, form))
+    End Function
+
+    Private Async Function Read(response As HttpResponseMessage) As Task(Of String)
+        Url = response.RequestMessage.RequestUri.AbsolutePath
+        Dim body = Await response.Content.ReadAsStringAsync()
+        Assert.True(response.IsSuccessStatusCode, $"{Url}: {CInt(response.StatusCode)}{vbLf}{body}")
+        Return body
+    End Function
+
+    Public Async Function LogIn(accountType As String, id As Integer, lastname As String) As Task(Of String)
+        Return Await Post("/Login/Index", "Status", accountType, "IDNo", id.ToString(), "Lastname", lastname)
+    End Function
+End Class
+
+''' <summary>Users and data made through the pages, for the tests to start from.</summary>
+Public Module Site
+    ''' <summary>A name no other test uses.</summary>
+    Public Function Unique(prefix As String) As String
+        Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>The value of the option showing this text, in any select of the page.</summary>
+    Public Function OptionValue(html As String, text As String) As String
+        Dim m = Regex.Match(html, "<option[^>]*value=""([^""]*)""[^>]*>" & Regex.Escape(WebUtility.HtmlEncode(text)) & "</option>")
+        Assert.True(m.Success, $"no option '{text}'")
+        Return m.Groups(1).Value
+    End Function
+
+    ''' <summary>The seeded administrator (ID 1, last name Administrator), logged in.</summary>
+    Public Async Function Admin() As Task(Of Browser)
+        Dim b As New Browser()
+        Await b.LogIn("ADMIN", 1, "Administrator")
+        Return b
+    End Function
+
+    ''' <summary>Creates an account on the administrator's page; returns its login ID.</summary>
+    Public Async Function NewAccount(kind As String, lastname As String) As Task(Of Integer)
+        Dim b = Await Admin()
+        Dim page = Await b.Post(If(kind = "TEACHER", "/Home/CreateTeacherAccount", "/Teachers/CreateStudentAccount"),
+                                "Firstname", "Test", "Lastname", lastname, "SelectedSchool", "Lakeside High School")
+        Dim m = Regex.Match(page, "Login ID: (\d+)")
+        Assert.True(m.Success, page)
+        Return Integer.Parse(m.Groups(1).Value)
+    End Function
+
+    ''' <summary>A new teacher, logged in.</summary>
+    Public Async Function NewTeacher() As Task(Of Browser)
+        Dim lastname = Unique("Teacher")
+        Dim b As New Browser()
+        Await b.LogIn("TEACHER", Await NewAccount("TEACHER", lastname), lastname)
+        Return b
+    End Function
+
+    ''' <summary>A new student, logged in; its ID is in studentID.</summary>
+    Public Async Function NewStudent() As Task(Of (Browser, Integer))
+        Dim lastname = Unique("Student")
+        Dim id = Await NewAccount("STUDENT", lastname)
+        Dim b As New Browser()
+        Await b.LogIn("STUDENT", id, lastname)
+        Return (b, id)
+    End Function
+
+    ''' <summary>
+    ''' A new teacher, logged in, whose profile is set: a course (the name returned) teaching
+    ''' Algebra as the current course and subject, Lakeside High School, Grade 9. The section
+    ''' pages open only for such a teacher.
+    ''' </summary>
+    Public Async Function TeacherWithProfile() As Task(Of (Browser, String))
+        Dim b = Await NewTeacher()
+        Dim course = Unique("Course")
+        Dim form = Await b.Get("/Courses/AddCourses")
+        Await b.Post("/Courses/AddCourses", "Classname", course, "CourseDescription", "A course",
+                     "Subjects.SelectedSubject", OptionValue(form, "Mathematics - Algebra"), "Period.SelectedPeriod", "1",
+                     "Startdate", Date.Today.ToString("yyyy-MM-dd"), "Enddate", Date.Today.AddMonths(4).ToString("yyyy-MM-dd"),
+                     "Starttime", "09:00", "Endtime", "10:00", "NoCreditHours", "3", "DefaultCourse", "true", "DefaultSubject", "true")
+        Dim profile = Await b.Get("/Teachers/EditProfile")
+        Await b.Post("/Teachers/EditProfile", "SelectedCourse", OptionValue(profile, course),
+                     "SelectedSubject", OptionValue(form, "Mathematics - Algebra"),
+                     "SchoolID", OptionValue(profile, "Lakeside High School"), "GradeLevelID", OptionValue(profile, "Grade 9"))
+        Return (b, course)
+    End Function
+End Module
