@@ -196,7 +196,7 @@ Public Class CourseData
                         .Parameters.AddWithValue("@TeacherID", Integer.Parse(HttpContext.Current.Session("LoggedInTeacherID")))
                         .Parameters.AddWithValue("@CourseID", CourseID)
                         'remove from teachercourses and courses subjects if it exists
-                        If .ExecuteNonQuery = 0 Then
+                        If .ExecuteNonQuery > 0 Then
                             RemoveTeachersCoursesEntry()
                             RemoveCoursesSubjectsEntry()
                             succ = True

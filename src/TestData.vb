@@ -389,7 +389,7 @@ Public Class TestData
                         .Parameters.AddWithValue("@TestID", Me.TestID)
 
 
-                        If .ExecuteNonQuery = 0 Then
+                        If .ExecuteNonQuery > 0 Then
 
                             RemoveTest = True
                         Else

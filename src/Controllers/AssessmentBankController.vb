@@ -254,7 +254,7 @@ Public Class AssessmentBankController
 
     Function FilterAssessments() As ActionResult
         If ATeacherLoggedIn() Then
-            Dim objFilterData As New FilterData
+            Dim objFilterData As New FilterData With {.TeacherID = Session("LoggedinTeacherID")}
             With objFilterData
                 .LoadFilterTypes()
                 .LoadQuestionTypes()

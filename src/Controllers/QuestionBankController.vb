@@ -215,6 +215,7 @@ Public Class QuestionBankController
                 Return RedirectToAction("Index")
             Else
                 ViewBag.StatusMessage = SS
+                general.LoadQuestionBankLists(objQuestionData)
                 Return View(objQuestionData)
             End If
         Else
@@ -223,7 +224,7 @@ Public Class QuestionBankController
     End Function
     Function FilterQuestion() As ActionResult
         If ATeacherLoggedIn() Then
-            Dim objFilterData As New FilterData
+            Dim objFilterData As New FilterData With {.TeacherID = Session("LoggedinTeacherID")}
             objFilterData.LoadFilterTypes()
             objFilterData.LoadQuestionTypes()
             objFilterData.LoadClasses()

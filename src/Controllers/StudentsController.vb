@@ -35,7 +35,7 @@ Public Class StudentsController
                     ViewBag.StatusMessage = "Profile NOT updated"
                 End If
 
-                .LoadTeacherInfo()
+                .LoadStudentInfo()
                 .LoadSchoolsList()
                 .LoadGradeLevelsList()
             End With

@@ -115,4 +115,45 @@ Public Module Site
                      "SchoolID", OptionValue(profile, "Lakeside High School"), "GradeLevelID", OptionValue(profile, "Grade 9"))
         Return (b, course)
     End Function
+
+    ''' <summary>
+    ''' Writes a question on QuestionBank/CreateQuestion as the teacher b (profile set) would, with
+    ''' the standard "Number and Quantity"; returns its QuestionID, read from the bank list. Answers
+    ''' by type: 1 Yes/No, "Yes" correct; 2 short answer "Answer"; 3 single choice "Choice 1".."Choice 4",
+    ''' choice 2 correct; 4 multiple choices "Choice 1".."Choice 4", choices 1 and 3 correct.
+    ''' </summary>
+    Public Async Function NewQuestion(b As Browser, questionType As Integer, stem As String) As Task(Of Integer)
+        Dim form = Await b.Get("/QuestionBank/CreateQuestion")
+        Dim fields As New List(Of String) From {"SelectedStandard", OptionValue(form, "Number and Quantity"),
+            "SelectedQType", questionType.ToString(), "QuestionStem", stem, "YesNo", "1", "ShortAnswer", "Answer", "SelectedChoice", "2",
+            "Choice1Checked", (questionType = 4).ToString(), "Choice3Checked", (questionType = 4).ToString()}
+        For i = 1 To 4
+            fields.AddRange({$"Choice{i}Text", $"Choice {i}", $"Choice{i}Text_MCH", $"Choice {i}"})
+        Next
+        Dim page = Await b.Post("/QuestionBank/CreateQuestion", fields.ToArray())
+        Assert.Equal("/QuestionBank", b.Url)
+        ' The list shows 5 questions a page, oldest first: the new one is on the last page.
+        Dim pages = Regex.Matches(page, "name=""button"" value=""(\d+)""")
+        page = Await b.Post("/QuestionBank/Index", "button", pages(pages.Count - 1).Groups(1).Value)
+        Dim m = Regex.Match(page, "QUES(\d+)</td>\s*<td>" & Regex.Escape(WebUtility.HtmlEncode(stem)) & "</td>")
+        Assert.True(m.Success, page)
+        Return Integer.Parse(m.Groups(1).Value)
+    End Function
+
+    ''' <summary>
+    ''' An assessment made on AssessmentBank/CreateAssessment (description "About " + name) by a teacher
+    ''' whose profile is set, holding these questions (each added on QuestionBank/AddtoAssessment);
+    ''' returns its AssessmentID.
+    ''' </summary>
+    Public Async Function NewAssessment(b As Browser, name As String, ParamArray questionIDs As Integer()) As Task(Of Integer)
+        Dim page = Await b.Post("/AssessmentBank/CreateAssessment", "Assessmentname", name, "Description", "About " & name)
+        Dim m = Regex.Match(page, "<td>" & Regex.Escape(WebUtility.HtmlEncode(name)) & "</td>.*?iAssessmentID=(\d+)", RegexOptions.Singleline)
+        Assert.True(m.Success, page)
+        Dim id = Integer.Parse(m.Groups(1).Value)
+        For Each q In questionIDs
+            Await b.Get("/QuestionBank/AddtoAssessment/" & q)
+            Assert.Contains("Question has been added to assessment", Await b.Post("/QuestionBank/AddtoAssessment", "SelectedAssessment", id.ToString()))
+        Next
+        Return id
+    End Function
 End Module
