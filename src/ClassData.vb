@@ -35,7 +35,7 @@ Public Class ClassData
     Public Function CreateClass(ByRef strMessage As String) As Boolean
         Dim success As Boolean = False
         Dim str As String
-        Dim iClassID As Integer = ToID(SelectedClass)
+        Dim iClassID As Integer = SubjectsData.ToID(SelectedClass)
         If iClassID <= 0 Then
             strMessage = "Please select a class"
             Return False
@@ -108,7 +108,7 @@ Public Class ClassData
                         .Connection.Open()
                         .CommandText = str
                         .Parameters.AddWithValue("@TeacherID", Integer.Parse(Current.Session("LoggedinTeacherID")))
-                        .Parameters.AddWithValue("@ClassID", ToID(SelectedClass))
+                        .Parameters.AddWithValue("@ClassID", SubjectsData.ToID(SelectedClass))
                         If .ExecuteNonQuery() > 0 Then
                             success = True
                         Else
@@ -208,16 +208,6 @@ Public Class ClassData
         Starttime = reader("Starttime").ToString
         Endtime = reader("Endtime").ToString
     End Sub
-
-    ''' <summary>
-    ''' The id held by a dropdown value, 0 when nothing is selected.
-    ''' </summary>
-    Private Shared Function ToID(ByVal strID As String) As Integer
-        If IsNumeric(strID) Then
-            Return CInt(strID)
-        End If
-        Return 0
-    End Function
 
     ''' <summary>
     ''' DBNull for an empty entry, else the text (or the date it names, when asDate).

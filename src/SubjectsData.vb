@@ -361,7 +361,7 @@ Public Class SubjectsData
     ''' <summary>
     ''' The id held by a dropdown value, 0 when nothing is selected.
     ''' </summary>
-    Private Shared Function ToID(ByVal strID As String) As Integer
+    Friend Shared Function ToID(ByVal strID As String) As Integer
         If IsNumeric(strID) Then
             Return CInt(strID)
         End If

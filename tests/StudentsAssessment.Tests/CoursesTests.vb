@@ -36,8 +36,10 @@ Public Class CoursesTests
         Dim result = Await AddCourse(b, "Science - Chemistry", defaults:=True)
         Assert.DoesNotContain("could not", result.Item1)
         Assert.Contains("Science - Chemistry", Await CourseRow(b, result.Item2))
-        ' The ticked defaults make its subject the teacher's current subject.
-        Assert.Contains($"data-current=""{OptionValue(form, "Science - Chemistry")}""", Await b.Get("/Teachers/EditProfile"))
+        ' The ticked defaults make it the teacher's current course and its subject the current subject.
+        Dim profile = Await b.Get("/Teachers/EditProfile")
+        Assert.Contains($"selected=""selected"" value=""{Await CourseID(b, result.Item2)}"">{result.Item2}<", profile)
+        Assert.Contains($"data-current=""{OptionValue(form, "Science - Chemistry")}""", profile)
     End Function
 
     <Fact>

@@ -88,4 +88,13 @@ Public Class LoginTests
         Await teacher.Get("/Home/CreateTeacherAccount")
         Assert.Equal("/Login", teacher.Url)
     End Function
+
+    <Fact>
+    Public Async Function ErrorAndDemoPagesAnswer() As Task
+        Dim b As New Browser()
+        Assert.Contains("an error occurred", Await b.Get("/Error"))
+        Assert.Contains("does not exist", Await b.Get("/Error/NotFound"))
+        Assert.Contains("datepicker", Await b.Get("/jQueryUI"))
+        Assert.Contains("Button pressed: Delete", Await b.Post("/MultipleSubmits", "button", "Delete"))
+    End Function
 End Class

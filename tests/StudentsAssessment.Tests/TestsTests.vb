@@ -233,6 +233,29 @@ Public Class TestsTests
         Await shown(1, "value=""2"" checked")
     End Function
 
+    ''' <summary>
+    ''' No page turns a code off or lets it run out, so the test changes the code's row in the
+    ''' database, as the site reaches it (STANDIN_SQL, default the stand-in on this machine).
+    ''' </summary>
+    <Fact>
+    Public Async Function InactiveAndExpiredCodesAreRefused() As Task
+        Dim s = Await Setup.Assigned()
+        Dim database = If(Environment.GetEnvironmentVariable("STANDIN_SQL"), "Data Source=127.0.0.1,1433;Initial Catalog=AssessmentDB;User ID=sa;Password=StandIn1;")
+        For Each change In {"IsActive=0", "Expirydate='2000-01-01'"}
+            Using connection As New System.Data.SqlClient.SqlConnection(database)
+                connection.Open()
+                Using command = connection.CreateCommand()
+                    command.CommandText = $"UPDATE TestNumbers SET IsActive=1, Expirydate='2100-01-01' WHERE TestNo=@code; UPDATE TestNumbers SET {change} WHERE TestNo=@code"
+                    command.Parameters.AddWithValue("@code", s.Code)
+                    Assert.Equal(2, command.ExecuteNonQuery())
+                End Using
+            End Using
+            Dim page = Await s.StartTest()
+            Assert.Equal("/TestTaking/Preliminaries", s.Student.Url)
+            Assert.Contains("deactivated or expired", Message(page))
+        Next
+    End Function
+
     <Fact>
     Public Async Function PagesThroughATestsQuestions() As Task
         Dim s = Await Setup.Assigned()
