@@ -513,32 +513,17 @@ Public Class StudentData
     ''' (0 when NULL).
     ''' </summary>
     Public Sub LoadStudentInfo(ByVal iStudentID As Integer)
-        Dim str As String
         StudentID = iStudentID
         Try
-            Dim connecstr = ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
-            Using conn As New SqlConnection(connecstr)
-                str = <![CDATA[
-                                SELECT Firstname, Lastname, Joindate, SchoolID, GradeLevelID FROM Students WHERE StudentID=@StudentID
-                    ]]>.Value
-                Using comm As New SqlCommand()
-                    With comm
-                        .Connection = conn
-                        .Connection.Open()
-                        .CommandText = str
-                        .Parameters.AddWithValue("@StudentID", iStudentID)
-                    End With
-                    Using reader As SqlDataReader = comm.ExecuteReader()
-                        If reader.Read() Then
-                            Firstname = reader("Firstname").ToString
-                            Lastname = reader("Lastname").ToString
-                            Joindate = If(IsDBNull(reader("Joindate")), "", DateTime.Parse(reader("Joindate")).ToShortDateString)
-                            SelectedSchool = If(IsDBNull(reader("SchoolID")), 0, CInt(reader("SchoolID")))
-                            SelectedGradeLevel = If(IsDBNull(reader("GradeLevelID")), 0, CInt(reader("GradeLevelID")))
-                        End If
-                    End Using
-                End Using
-            End Using
+            Dim objProfile As New ProfileData With {.StudentID = iStudentID}
+            objProfile.LoadStudentInfo()
+            If objProfile.Status = "STUDENT" Then
+                Firstname = objProfile.Firstname
+                Lastname = objProfile.Lastname
+                Joindate = objProfile.Joindate
+                SelectedSchool = objProfile.SchoolID
+                SelectedGradeLevel = objProfile.GradeLevelID
+            End If
         Catch ex As Exception
             Errormessage = "Problem loading the student's information"
         End Try
