@@ -81,6 +81,42 @@ Public Class AdminTests
     End Function
 
     <Fact>
+    Public Async Function AdminCreatesTeachersFromWorkbook() As Task
+        Dim b = Await Admin()
+        Dim names = {Unique("Xls"), Unique("Xls")}
+        Dim rows = {New String() {"Firstname", "Lastname", "JoinDate", "School"},
+                    New String() {"Ann", names(0), "1/2/2020", "Lakeside High School"},
+                    New String() {"Bob", names(1), "1/3/2020", "Central High School"}}
+        Dim page = Await b.Upload("/AdminTeachers/ImportExcel", names(0) & ".xlsx", Workbook(True, rows))
+        Assert.Contains("<th>JoinDate</th>", page)
+        Assert.Contains($"<td>Bob</td><td>{names(1)}</td><td>1/3/2020</td><td>Central High School</td>", page)
+        page = Await b.Upload("/AdminTeachers/ImportExcel", names(0) & ".xls", Workbook(False, rows))
+        Assert.Contains($"<td>Ann</td><td>{names(0)}</td><td>1/2/2020</td><td>Lakeside High School</td>", page)
+        page = Await b.Post("/AdminTeachers/BulkCreateTeachers")
+        Dim list = Await b.Get("/AdminTeachers/ViewTeachers")
+        For Each row In rows.Skip(1)
+            Dim m = Regex.Match(page, $"Teacher account created for {row(0)} {row(1)}. Login ID: (\d+)")
+            Assert.True(m.Success, page)
+            Dim teacher As New Browser()
+            Await teacher.LogIn("TEACHER", Integer.Parse(m.Groups(1).Value), row(1))
+            Assert.Equal("/Teachers/Firsttime", teacher.Url)
+            Assert.Contains($"<td>{m.Groups(1).Value}</td><td>{row(0)}</td><td>{row(1)}</td><td></td><td>{row(2)}</td><td>{row(3)}</td>", list)
+        Next
+    End Function
+
+    <Fact>
+    Public Async Function WorkbookWithoutTheColumnsListsNothing() As Task
+        Dim b = Await Admin()
+        Dim book = Workbook(False, {"Name", "Town"}, {"Ann", "Austin"})
+        For Each upload In {("AdminTeachers", "BulkCreateTeachers"), ("AdminSchools", "UploadSchools")}
+            Dim page = Await b.Upload($"/{upload.Item1}/ImportExcel", Unique("Wrong") & ".xls", book)
+            Assert.DoesNotContain("<td>Ann</td>", page)
+            Assert.Contains("Nothing to upload.", Await b.Post($"/{upload.Item1}/{upload.Item2}"))
+        Next
+        Assert.Contains("Log in as a teacher", Await New Browser().Get("/"))
+    End Function
+
+    <Fact>
     Public Async Function AdminRemovesStudent() As Task
         Dim b = Await Admin()
         Dim lastname = Unique("Gone")
@@ -170,6 +206,23 @@ Public Class AdminTests
         Assert.Contains($"<td>{school}</td><td>Lakeside District</td>", page)
         ' Only an .xls fills the list of schools to save; after a .csv it is empty.
         Assert.Contains("Nothing to upload.", Await b.Post("/AdminSchools/UploadSchools"))
+    End Function
+
+    <Fact>
+    Public Async Function AdminUploadsSchoolsFromWorkbook() As Task
+        Dim b = Await Admin()
+        Dim school = Unique("School"), lost = Unique("Lost")
+        Dim page = Await b.Upload("/AdminSchools/ImportExcel", school & ".xls", Workbook(False,
+            {"School name", "School district", "State", "City"},
+            {school, "Austin Independent School District", "Texas", "Austin"},
+            {lost, "Austin Independent School District", "Atlantis", "Austin"}))
+        Assert.Contains($"<td>{school}</td><td>Austin Independent School District</td><td>Texas</td><td>Austin</td>", page)
+        page = Shown(Await b.Post("/AdminSchools/UploadSchools"))
+        Assert.Contains($"School '{school}' saved", page)
+        Assert.Contains($"School '{lost}' not saved, not found:", page)
+        Dim form = Await b.Get("/Home/CreateTeacherAccount")
+        OptionValue(form, school)
+        Assert.DoesNotContain(lost, form)
     End Function
 
     <Fact>

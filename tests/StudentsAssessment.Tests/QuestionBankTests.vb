@@ -170,6 +170,28 @@ Public Class QuestionBankTests
     End Function
 
     <Fact>
+    Public Async Function UploadsQuestionsFromAWorkbook() As Task
+        Dim b = (Await TeacherWithProfile()).Item1
+        Dim had = Unique("Had? ")
+        Dim id = Await NewQuestion(b, 1, had)
+        Dim choice = Unique("Pick? "), yesNo = Unique("Odd? ")
+        Dim header = {"Question Stem", "Description", "QuestionType", "Standard", "Answer", "Correct?"}
+        Dim page = Await b.Upload("/QuestionBank/ImportExcel", Unique("Questions") & ".xls", Workbook(False, header,
+            {choice, "Sums", "Single Choice", "Writing", "3", Nothing},
+            {choice, "Sums", "Single Choice", "Writing", "4", "Yes"},
+            {yesNo, "Odd numbers", "Yes/No", "Writing", "Yes", "yes"},
+            {had, "Again", "Yes/No", "Writing", "No", "yes"}))
+        Assert.Contains($"<td>{choice}</td>", page)
+        Await b.Post("/QuestionBank/BulkUploadQAs")
+        Assert.Equal("/QuestionBank", b.Url)
+        Dim list = Rows(Await b.Get("/QuestionBank/Index"))
+        Assert.Equal({had, choice, yesNo}, list.Select(Function(r) r.Item2))
+        Assert.StartsWith("3|4 ✓", Await Answers(b, list(1).Item1))
+        Assert.StartsWith("Yes ✓", Await Answers(b, list(2).Item1))
+        Assert.Equal("Yes ✓|No", Await Answers(b, id))
+    End Function
+
+    <Fact>
     Public Async Function AddsAQuestionToAnAssessment() As Task
         Dim b = (Await TeacherWithProfile()).Item1
         Dim stem = Unique("Assessed? ")

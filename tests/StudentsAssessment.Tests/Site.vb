@@ -31,8 +31,16 @@ Public Class Browser
 
     ''' <summary>Posts one file as FileUpload1, as the upload pages do.</summary>
     Public Async Function Upload(path As String, fileName As String, content As String) As Task(Of String)
+        Return Await Upload(path, fileName, New StringContent(content))
+    End Function
+
+    Public Async Function Upload(path As String, fileName As String, content As Byte()) As Task(Of String)
+        Return Await Upload(path, fileName, New ByteArrayContent(content))
+    End Function
+
+    Private Async Function Upload(path As String, fileName As String, content As HttpContent) As Task(Of String)
         Dim form As New MultipartFormDataContent()
-        form.Add(New StringContent(content), "FileUpload1", fileName)
+        form.Add(content, "FileUpload1", fileName)
         Return Await Read(Await client.PostAsync(path, form))
     End Function
 
@@ -53,6 +61,25 @@ Public Module Site
     ''' <summary>A name no other test uses.</summary>
     Public Function Unique(prefix As String) As String
         Return prefix & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Function
+
+    ''' <summary>
+    ''' A workbook (.xlsx when xlsx, else .xls) whose sheet Sheet1 holds these rows of text cells;
+    ''' Nothing leaves a cell empty.
+    ''' </summary>
+    Public Function Workbook(xlsx As Boolean, ParamArray rows As String()()) As Byte()
+        Dim book As NPOI.SS.UserModel.IWorkbook = If(xlsx, New NPOI.XSSF.UserModel.XSSFWorkbook(), CType(New NPOI.HSSF.UserModel.HSSFWorkbook(), NPOI.SS.UserModel.IWorkbook))
+        Dim sheet = book.CreateSheet("Sheet1")
+        For r = 0 To rows.Length - 1
+            Dim row = sheet.CreateRow(r)
+            For c = 0 To rows(r).Length - 1
+                If rows(r)(c) IsNot Nothing Then row.CreateCell(c).SetCellValue(rows(r)(c))
+            Next
+        Next
+        Using stream As New IO.MemoryStream()
+            book.Write(stream)
+            Return stream.ToArray()
+        End Using
     End Function
 
     ''' <summary>The value of the option showing this text, in any select of the page.</summary>

@@ -149,6 +149,25 @@ Public Class StudentsTests
     End Function
 
     <Fact>
+    Public Async Function TeacherCreatesStudentsFromWorkbook() As Task
+        Dim teacher = Await NewTeacher()
+        Dim names = {Unique("Xls"), Unique("Xls")}
+        Dim page = Await teacher.Upload("/TeachersStudents/ImportExcel", names(0) & ".xls", Workbook(False,
+            {"Firstname", "Lastname", "JoinDate", "School"},
+            {"Amy", names(0), "9/1/2024", "Lakeside High School"},
+            {"Ben", names(1), "9/2/2024", "Riverside Middle School"}))
+        Assert.Contains($"<td>Amy</td><td>{names(0)}</td>", page)
+        page = Await teacher.Post("/TeachersStudents/BulkCreateStudents")
+        For Each lastname In names
+            Dim m = Regex.Match(page, $"Student account created for \w+ {lastname}. Login ID: (\d+)")
+            Assert.True(m.Success, page)
+            Dim student As New Browser()
+            Await student.LogIn("STUDENT", Integer.Parse(m.Groups(1).Value), lastname)
+            Assert.Equal("/Students", student.Url)
+        Next
+    End Function
+
+    <Fact>
     Public Async Function StudentOpensStudentArea() As Task
         Dim student = (Await NewStudent()).Item1
         Assert.Contains("/Students/EditProfile", Await student.Get("/Students/Index"))
