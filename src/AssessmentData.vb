@@ -472,7 +472,7 @@ Public Class AssessmentData
                             AssessmentsQuestions ON Assessments.AssessmentID=
                             AssessmentsQuestions.AssessmentID INNER JOIN Questions ON 
                             AssessmentsQuestions.QuestionID=Questions.QuestionID 
-                            WHERE Questions.QuestionType=@QuestionType and Assessments.TeacherID=@TeacherID
+                            WHERE Questions.QuestionTypeID=@QuestionType and Assessments.TeacherID=@TeacherID
                             ORDER BY Assessments.AssessmentID DESC
                     ]]>.Value
                 ElseIf iFiltertype = 5 Then

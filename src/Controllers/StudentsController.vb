@@ -5,7 +5,9 @@ Public Class StudentsController
 
     Function Index() As ActionResult
         If AStudentLoggedIn() Then
-            Return View()
+            Dim objProfileData As New ProfileData With {.StudentID = Integer.Parse(Session("LoggedinStudentID"))}
+            objProfileData.Teachermessages.LoadMessages(objProfileData.StudentID)
+            Return View(objProfileData)
         Else
             Return RedirectToAction("Index", "Home")
         End If

@@ -103,6 +103,8 @@ Friend Module Engine
         c.CreateFunction(Of Object, Object, Object, Object)("dateadd", AddressOf DateAdd, True)
         c.CreateFunction(Of Object, Object, Object, Object)("datediff", AddressOf DateDiff, True)
         c.CreateFunction(Of Object, Object, Object)("like", AddressOf SqlLike, True)
+        ' SQL Server's default collation: case-insensitive, trailing blanks ignored.
+        c.CreateCollation("SQLSERVER", Function(a, b) String.Compare(a.TrimEnd(" "c), b.TrimEnd(" "c), StringComparison.OrdinalIgnoreCase))
         Using cmd = New SqliteCommand("PRAGMA foreign_keys=ON", c)
             cmd.ExecuteNonQuery()
         End Using

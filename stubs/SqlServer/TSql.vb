@@ -275,10 +275,10 @@ Friend Module TSql
     End Function
 
     ' CREATE TABLE: "INT IDENTITY(1,1) PRIMARY KEY" -> "INTEGER PRIMARY KEY AUTOINCREMENT" (a separate
-    ' PRIMARY KEY constraint on that column is dropped), text types get COLLATE NOCASE (SQL Server's
-    ' default collation ignores case), (MAX) is dropped, and so is anything after the column list
-    ' (ON [PRIMARY]). Other type names stay as written: SQLite keeps them as the declared type,
-    ' which decides the type of the result columns.
+    ' PRIMARY KEY constraint on that column is dropped), text types get COLLATE SQLSERVER (SQL
+    ' Server's default collation ignores case and trailing blanks), (MAX) is dropped, and so is
+    ' anything after the column list (ON [PRIMARY]). Other type names stay as written: SQLite keeps
+    ' them as the declared type, which decides the type of the result columns.
     Private Function RewriteCreateTable(o As List(Of Token)) As List(Of Token)
         Dim open = o.FindIndex(Function(x) x.IsOp("("))
         If open < 0 Then Return o
@@ -321,9 +321,9 @@ Friend Module TSql
                 End If
                 Dim ci = it.FindIndex(Function(x) x.IsWord("COLLATE"))
                 If ci >= 0 AndAlso ci + 1 < it.Count Then
-                    it(ci + 1) = New Token(TokKind.Word, If(it(ci + 1).Name.ToUpperInvariant().Contains("_CS"), "BINARY", "NOCASE"))
+                    it(ci + 1) = New Token(TokKind.Word, If(it(ci + 1).Name.ToUpperInvariant().Contains("_CS"), "BINARY", "SQLSERVER"))
                 Else
-                    it.Insert(typeEnd, New Token(TokKind.Word, "COLLATE NOCASE"))
+                    it.Insert(typeEnd, New Token(TokKind.Word, "COLLATE SQLSERVER"))
                 End If
             End If
             outItems.Add(it)

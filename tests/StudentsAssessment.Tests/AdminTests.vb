@@ -37,7 +37,7 @@ Public Class AdminTests
         Dim b = Await Admin()
         Dim form = Await b.Get("/AdminTeachers/RemoveTeacher")
         Assert.Equal(id.ToString(), OptionValue(form, "Test " & lastname))
-        Dim page = Await b.Post("/AdminTeachers/RemoveTeacher", "SelectedTeacher", id.ToString())
+        Dim page = Await b.Post("/AdminTeachers/RemoveTeacher", "SelectedTeacher", id.ToString(), "SelectedTeacher", "0")
         Assert.Contains($"Selected TEACHER is REMOVED 'Test {lastname}'  from SYSTEM", Shown(page))
         Assert.Contains("No account matches", Await New Browser().LogIn("TEACHER", id, lastname))
     End Function
@@ -122,16 +122,28 @@ Public Class AdminTests
         Dim lastname = Unique("Gone")
         Dim id = Await NewAccount("STUDENT", lastname)
         Dim form = Await b.Get("/AdminStudents/RemoveStudent")
-        Dim page = Await b.Post("/AdminStudents/RemoveStudent", "SelectedStudent", OptionValue(form, "Test " & lastname))
+        Dim page = Await b.Post("/AdminStudents/RemoveStudent", "SelectedStudent", OptionValue(form, "Test " & lastname), "SelectedStudent", "0")
         Assert.Contains("This student is removed from the system", page)
         Assert.Contains("No account matches", Await New Browser().LogIn("STUDENT", id, lastname))
 
         lastname = Unique("Gone")
         id = Await NewAccount("STUDENT", lastname)
         form = Await b.Get("/AdminSchools/RemoveStudent")
-        page = Await b.Post("/AdminSchools/RemoveStudent", "SelectedStudent", OptionValue(form, "Test " & lastname))
+        page = Await b.Post("/AdminSchools/RemoveStudent", "SelectedStudent", OptionValue(form, "Test " & lastname), "SelectedStudent", "0")
         Assert.Contains($"Selected SUBJECT is REMOVED 'Test {lastname}'  from SYSTEM", Shown(page))
         Assert.Contains("No account matches", Await New Browser().LogIn("STUDENT", id, lastname))
+    End Function
+
+    <Fact>
+    Public Async Function RemovePagesPostNoneWhileTheirListIsEmpty() As Task
+        Dim b = Await Admin()
+        For Each remove In {("AdminTeachers/RemoveTeacher", "SelectedTeacher"), ("AdminStudents/RemoveStudent", "SelectedStudent"),
+                            ("AdminSchools/RemoveStudent", "SelectedStudent")}
+            ' A select without options posts nothing, so the 0 that follows it is all the form sends.
+            Assert.Matches($"</select></p>\s*<input type=""hidden"" name=""{remove.Item2}"" value=""0"" />", Await b.Get("/" & remove.Item1))
+            Dim page = Await b.Post("/" & remove.Item1, remove.Item2, "0")
+            Assert.Contains("<p class=""status""></p>", page)
+        Next
     End Function
 
     <Fact>
@@ -232,6 +244,9 @@ Public Class AdminTests
         Dim form = Await b.Get("/AdminSubjects/AddSubject")
         Dim page = Await b.Post("/AdminSubjects/AddSubject", "Subjectname", name, "SelectedClass", OptionValue(form, "Mathematics"))
         Assert.Contains($"'{name}' <u>is already being</u> taught in 'Mathematics' class", Shown(page))
+        ' As in SQL Server, names compare without regard to case or trailing blanks.
+        page = Await b.Post("/AdminSubjects/AddSubject", "Subjectname", name.ToUpper() & " ", "SelectedClass", OptionValue(form, "Mathematics"))
+        Assert.Contains($"'{name.ToUpper()} ' <u>is already being</u> taught in 'Mathematics' class", Shown(page))
         ' The same name under another class is a new subject.
         page = Await b.Post("/AdminSubjects/AddSubject", "Subjectname", name, "SelectedClass", OptionValue(form, "Science"))
         Assert.Contains($"Successfully CREATED '{name}' subject in SYSTEM UNDER Science", Shown(page))

@@ -84,6 +84,19 @@ Public Class AssessmentBankTests
     End Function
 
     <Fact>
+    Public Async Function FiltersAssessmentsByQuestionType() As Task
+        Dim b = (Await TeacherWithProfile()).Item1
+        Dim yesNo = Unique("Quiz"), singleChoice = Unique("Quiz")
+        Await NewAssessment(b, yesNo, Await NewQuestion(b, 1, Unique("Stem")))
+        Await NewAssessment(b, singleChoice, Await NewQuestion(b, 3, Unique("Stem")))
+        For Each f In {("1", yesNo, singleChoice), ("3", singleChoice, yesNo)}
+            Dim page = Await b.Post("/AssessmentBank/FilterAssessments", "SelectedFilter", "4", "SelectedQType", f.Item1)
+            Assert.Single(RowIDs(page, f.Item2))
+            Assert.Empty(RowIDs(page, f.Item3))
+        Next
+    End Function
+
+    <Fact>
     Public Async Function EditsAnAssessment() As Task
         Dim b = (Await TeacherWithProfile()).Item1
         Dim name = Unique("Quiz")

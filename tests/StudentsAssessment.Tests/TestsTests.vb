@@ -86,6 +86,25 @@ Public Class TestsTests
         Assert.DoesNotContain(name, Await s.Teacher.Get("/Tests/ViewTests"))
         Await CreateTest(s.Teacher, name, s.AssessmentID, Date.Today.AddDays(7).ToString("yyyy-MM-dd"))
         Assert.Equal("This test already exists", Message(Await CreateTest(s.Teacher, name, s.AssessmentID)))
+        Assert.Equal("This test already exists", Message(Await CreateTest(s.Teacher, name.ToUpper() & " ", s.AssessmentID)))
+    End Function
+
+    <Fact>
+    Public Async Function StudentSeesTheMessagesOfAssignedTests() As Task
+        Dim s = Await Setup.Assigned()
+        Dim second = Unique("Test")
+        Await CreateTest(s.Teacher, second, s.AssessmentID)
+        Dim secondID = Await FindTestID(s.Teacher, second)
+        Dim secondCode = Await GenerateCode(s.Teacher, secondID)
+        Await Assign(s.Teacher, secondID, s.StudentID)
+        Dim page = Net.WebUtility.HtmlDecode(Await s.Student.Get("/Students/Index"))
+        Dim messages = Regex.Matches(page, "<li>(\w+) has been assigned to you by your teacher\.  Please use code '(\d+)' when taking it").
+            Select(Function(m) (m.Groups(1).Value, m.Groups(2).Value)).ToList()
+        Assert.Equal({(second, secondCode), (s.Test, s.Code)}, messages)
+        s.Code = messages(1).Item2
+        Assert.Contains("Question 1 of 4", Await s.StartTest())
+        Dim other = (Await NewStudent()).Item1
+        Assert.DoesNotContain("has been assigned to you", Await other.Get("/Students/Index"))
     End Function
 
     <Fact>
