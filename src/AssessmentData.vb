@@ -272,7 +272,7 @@ Public Class AssessmentData
             Dim sConnectString As String = ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
             Using objConnection As New SqlConnection(sConnectString)
                 Dim sSQL As String = <![CDATA[
-                    SELECT TOP 1 AssessmentID FROM Assessments WHERE TeacherID=@TeacherID AND Assessmentname LIKE @Assessmentname
+                    SELECT TOP 1 AssessmentID FROM Assessments WHERE TeacherID=@TeacherID AND Assessmentname=@Assessmentname
                     ]]>.Value
                 Using objCommand As New SqlCommand()
                     objCommand.Connection = objConnection
@@ -390,11 +390,6 @@ Public Class AssessmentData
                         .Parameters.AddWithValue("@AssessmentID_Duplicated", Me.AssessmentID_Duplicated)
                         Try
                             objCommand.ExecuteNonQuery()
-                            Using objCommand2 As New SqlCommand()
-                                objCommand2.Connection = objConnection
-                                objCommand2.CommandText = "SELECT @@Identity"
-                                Me.AssessmentID_Duplicated = CInt(objCommand2.ExecuteScalar)
-                            End Using
                         Catch ex As Exception
                         End Try
                     End With
@@ -441,7 +436,7 @@ Public Class AssessmentData
                 Dim sSQL As String = ""
                 If iFiltertype = 1 Then
                     sSQL = <![CDATA[
-                              SELECT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
+                              SELECT DISTINCT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
                             AssessmentsQuestions ON Assessments.AssessmentID=
                             AssessmentsQuestions.AssessmentID INNER JOIN Questions ON 
                             AssessmentsQuestions.QuestionID=Questions.QuestionID 
@@ -450,7 +445,7 @@ Public Class AssessmentData
                     ]]>.Value
                 ElseIf iFiltertype = 2 Then
                     sSQL = <![CDATA[
-                             SELECT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
+                             SELECT DISTINCT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
                             AssessmentsQuestions ON Assessments.AssessmentID=
                             AssessmentsQuestions.AssessmentID INNER JOIN Questions ON 
                             AssessmentsQuestions.QuestionID=Questions.QuestionID 
@@ -459,7 +454,7 @@ Public Class AssessmentData
                     ]]>.Value
                 ElseIf iFiltertype = 3 Then
                     sSQL = <![CDATA[
-                              SELECT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
+                              SELECT DISTINCT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
                             AssessmentsQuestions ON Assessments.AssessmentID=
                             AssessmentsQuestions.AssessmentID INNER JOIN Questions ON 
                             AssessmentsQuestions.QuestionID=Questions.QuestionID 
@@ -468,7 +463,7 @@ Public Class AssessmentData
                     ]]>.Value
                 ElseIf iFiltertype = 4 Then
                     sSQL = <![CDATA[
-                            SELECT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
+                            SELECT DISTINCT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
                             AssessmentsQuestions ON Assessments.AssessmentID=
                             AssessmentsQuestions.AssessmentID INNER JOIN Questions ON 
                             AssessmentsQuestions.QuestionID=Questions.QuestionID 
@@ -477,7 +472,7 @@ Public Class AssessmentData
                     ]]>.Value
                 ElseIf iFiltertype = 5 Then
                     sSQL = <![CDATA[
-                            SELECT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
+                            SELECT DISTINCT Assessments.AssessmentID, Assessmentname from Assessments INNER JOIN 
                             AssessmentsQuestions ON Assessments.AssessmentID=
                             AssessmentsQuestions.AssessmentID INNER JOIN Questions ON 
                             AssessmentsQuestions.QuestionID=Questions.QuestionID 

@@ -66,11 +66,21 @@ Public Class AssessmentBankTests
     End Function
 
     <Fact>
+    Public Async Function ListsAQuestionStemAsText() As Task
+        Dim b = (Await TeacherWithProfile()).Item1
+        Dim stem = "Is 2 < 3? " & Unique("Stem")
+        Dim q = "?iAssessmentID=" & Await NewAssessment(b, Unique("Quiz"), Await NewQuestion(b, 1, stem))
+        Dim page = Await b.Get("/AssessmentBank/ListQuestions" & q)
+        Assert.Contains(System.Net.WebUtility.HtmlEncode(stem), page)
+    End Function
+
+    <Fact>
     Public Async Function FiltersAssessments() As Task
         Dim b = (Await TeacherWithProfile()).Item1
         Dim qid = Await NewQuestion(b, 2, Unique("Stem"))
         Dim withQuestion = Unique("Quiz"), empty = Unique("Quiz")
-        Await NewAssessment(b, withQuestion, qid)
+        ' Two questions of the same class, subject and grade level: the assessment is listed once.
+        Await NewAssessment(b, withQuestion, qid, Await NewQuestion(b, 1, Unique("Stem")))
         Await NewAssessment(b, empty)
         Dim form = Await b.Get("/AssessmentBank/FilterAssessments")
         For Each f In {("1", "SelectedClass", OptionValue(form, "Mathematics")), ("2", "SelectedSubject", OptionValue(form, "Algebra")),
