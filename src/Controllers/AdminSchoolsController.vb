@@ -46,7 +46,7 @@ Public Class AdminSchoolsController
                 Next
 
                 ViewBag.output = outputs
-                Session("lstStudents") = Nothing
+                Session("SchoolsList") = Nothing
 
                 Return View()
             Else
@@ -101,6 +101,7 @@ Public Class AdminSchoolsController
                         schoolsdata.LoadSchoolsFromXLSandXLSX(path1, connString)
                     ElseIf extension.Trim() = ".xlsx" Then
                         connString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & path1 & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
+                        schoolsdata.LoadSchoolsFromXLSandXLSX(path1, connString)
                         Dim dt As DataTable = Utility.ConvertXSLXtoDataTable(path1, connString)
                         ViewBag.Data = dt
                     End If

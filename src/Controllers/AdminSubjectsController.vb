@@ -88,7 +88,6 @@ Public Class AdminSubjectsController
     <HttpPost> _
     Function RemoveSubject(ByVal objSubjectsData As SubjectsData) As ActionResult
         If AnAdminLoggedIn() Then
-            objSubjectsData.LoadSubjectsList()
             Dim sSubjectName As String = GetSubjectName(objSubjectsData.SelectedSubject)
             If Integer.Parse(objSubjectsData.SelectedSubject) > 0 Then
                 Dim errormessage As String = ""
@@ -98,6 +97,7 @@ Public Class AdminSubjectsController
                     ViewBag.StatusMessage = errormessage
                 End If
             End If
+            objSubjectsData.LoadSubjectsList()
             Return View(objSubjectsData)
         Else
             Return RedirectToAction("Index", "Home")

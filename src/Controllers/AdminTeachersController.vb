@@ -58,7 +58,7 @@ Namespace Controllers
                         i += 1
                     Next
                     ViewBag.output = strOutput
-                    Session("lstStudents") = Nothing
+                    Session("lstTeachers") = Nothing
                     Return View()
                 Else
                     ViewBag.Statusmessage = "Nothing to upload.  Questions/Answers list empty"
@@ -202,8 +202,8 @@ Namespace Controllers
                         End If
                         Request.Files("FileUpload1").SaveAs(fileLocation)
                         If fileExtension = ".csv" Then
-                            ' Only the .xls branch fills objTeacher.TeachersDataList. The .csv and
-                            ' .xlsx branches build a DataTable for the view instead.
+                            ' The .csv branch does not fill objTeacher.TeachersDataList. It builds a
+                            ' DataTable for the view instead.
                             Dim csvData As DataTable = Utility.ConvertCSVtoDataTable(fileLocation)
                             ViewBag.Data = csvData
                         ElseIf fileExtension.Trim = ".xls" Then
@@ -214,6 +214,7 @@ Namespace Controllers
                         ElseIf fileExtension.Trim = ".xlsx" Then
                             ' The ACE 12.0 provider is used for .xlsx, which Jet cannot open.
                             connectionString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & fileLocation & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
+                            objTeacher.LoadTeachersFromXLSandXLSX(fileLocation, connectionString)
                             Dim dt As DataTable = Utility.ConvertXSLXtoDataTable(fileLocation, connectionString)
                             ViewBag.Data = dt
                         End If
@@ -294,6 +295,7 @@ Namespace Controllers
                     Else
                         result = False
                         strformatError = String.Format("The School given for {0} is not valid<br/>", dr("Firstname").ToString & " " & dr("Lastname").ToString)
+                        Exit For
                     End If
                 Next
             End If

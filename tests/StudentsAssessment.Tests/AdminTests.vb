@@ -74,7 +74,7 @@ Public Class AdminTests
                                   "Firstname,Lastname,JoinDate,School" & vbLf & $"Ann,{lastname},1/2/2020,Lakeside High School" & vbLf)
         Assert.Contains("<th>JoinDate</th>", page)
         Assert.Contains($"<td>Ann</td><td>{lastname}</td><td>1/2/2020</td><td>Lakeside High School</td>", page)
-        ' Only an .xls fills the list of teachers to create; after a .csv it is empty.
+        ' A .csv does not fill the list of teachers to create; after it the list is empty.
         page = Await b.Post("/AdminTeachers/BulkCreateTeachers")
         Assert.Contains("Nothing to upload.", page)
         Assert.DoesNotContain(lastname, (Await b.Get("/AdminTeachers/ViewTeachers")))
@@ -216,7 +216,7 @@ Public Class AdminTests
         Assert.Equal("/AdminSchools/ImportExcel", b.Url)
         Assert.Contains("<th>School name</th>", page)
         Assert.Contains($"<td>{school}</td><td>Lakeside District</td>", page)
-        ' Only an .xls fills the list of schools to save; after a .csv it is empty.
+        ' A .csv does not fill the list of schools to save; after it the list is empty.
         Assert.Contains("Nothing to upload.", Await b.Post("/AdminSchools/UploadSchools"))
     End Function
 
@@ -235,6 +235,19 @@ Public Class AdminTests
         Dim form = Await b.Get("/Home/CreateTeacherAccount")
         OptionValue(form, school)
         Assert.DoesNotContain(lost, form)
+    End Function
+
+    <Fact>
+    Public Async Function XlsxListIsSavedOnce() As Task
+        Dim b = Await Admin()
+        Dim name = Unique("Xlsx")
+        For Each upload In {("AdminSchools", "UploadSchools", {"School name", "School district", "State", "City"}, {name, "Austin Independent School District", "Texas", "Austin"}, $"School '{name}' saved"),
+                            ("AdminTeachers", "BulkCreateTeachers", {"Firstname", "Lastname", "JoinDate", "School"}, {"Ann", name, "1/2/2020", "Lakeside High School"}, $"Teacher account created for Ann {name}.")}
+            Await b.Upload($"/{upload.Item1}/ImportExcel", name & ".xlsx", Workbook(True, upload.Item3, upload.Item4))
+            Assert.Contains(upload.Item5, Shown(Await b.Post($"/{upload.Item1}/{upload.Item2}")))
+            ' The saved list is cleared, so a second post saves nothing again.
+            Assert.DoesNotContain(upload.Item5, Shown(Await b.Post($"/{upload.Item1}/{upload.Item2}")))
+        Next
     End Function
 
     <Fact>
