@@ -186,7 +186,7 @@ Public Class CourseData
             Using connection As New SqlClient.SqlConnection(cs)
                 Dim query As String = New XCData("
                     DELETE FROM Courses WHERE CourseId=@CourseID and 
-                    (SELECT TOP 1 TeacherID FROM TeachersCourses WHERE CourseID=@CourseID) = @TeacherID
+                    @TeacherID IN (SELECT TeacherID FROM TeachersCourses WHERE CourseID=@CourseID)
                     ").Value
                 Using cmd As New SqlClient.SqlCommand
                     cmd.Connection = connection
@@ -227,7 +227,7 @@ Public Class CourseData
                         .Parameters.AddWithValue("@TeacherID", Integer.Parse(HttpContext.Current.Session("LoggedInTeacherID")))
                         .Parameters.AddWithValue("@CourseID", CourseID)
                         'remove from teachercourses and courses  if it exists
-                        succ = CInt(.ExecuteScalar()) > 0
+                        succ = .ExecuteNonQuery() > 0
                     End With
                 End Using
             End Using
@@ -251,7 +251,7 @@ Public Class CourseData
                         .CommandText = query
                         .Parameters.AddWithValue("@CourseID", CourseID)
                         .Parameters.AddWithValue("@TeacherID", Integer.Parse(HttpContext.Current.Session("LoggedInTeacherID")))
-                        succ = CInt(.ExecuteScalar()) > 0
+                        succ = .ExecuteNonQuery() > 0
 
                     End With
                 End Using
@@ -359,7 +359,7 @@ Public Class CourseData
         End Try
     End Sub
 
-    Private Function TeacherAlreadyTeachesCourse() As Boolean
+    Function TeacherAlreadyTeachesCourse() As Boolean
         Dim exists As Boolean = False
         Dim cs = ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
         Try
@@ -422,8 +422,7 @@ Public Class CourseData
         Try
             Using connection As New SqlClient.SqlConnection(cs)
                 Dim query As String = New XCData("
-                    SELECT Courses.CourseID, Classname FROM Courses INNER JOIN TeachersCourses ON Courses.CourseID=
-                    TeachersCourses.CourseID 
+                    SELECT Courses.CourseID, Classname FROM Courses
                     ").Value
 
                 Using cmd As New SqlClient.SqlCommand

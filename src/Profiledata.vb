@@ -477,8 +477,8 @@ Public Class ProfileData
                 Me.Errormessage = "Email address is invalid"
             ElseIf Me.Joindate IsNot Nothing Then
                 ' Compares dates only, so today passes and yesterday fails. A Joindate that
-                ' Date.Parse cannot read throws. Inside UpdateTeacherProfile that becomes a
-                ' plain False with no message.
+                ' Date.Parse cannot read throws. Inside UpdateTeacherProfile that becomes
+                ' False with its error message.
                 If Date.Parse(Me.Joindate).Date < Date.Now.Date Then
                     NoError = False
                     Me.Errormessage = "Join date cannot be in the past"
@@ -493,8 +493,8 @@ Public Class ProfileData
     ''' <summary>
     ''' Saves the teacher's email, current course, class and subject, school and grade level. It
     ''' returns False when the entries fail CheckTeacherData (Errormessage says why), when no
-    ''' row was updated, or when any exception is thrown. A database failure leaves Errormessage
-    ''' unset.
+    ''' row was updated, or when any exception is thrown (Errormessage then says the profile
+    ''' could not be updated).
     ''' </summary>
     Friend Function UpdateTeacherProfile() As Boolean
         Dim success As Boolean = False
@@ -540,8 +540,8 @@ Public Class ProfileData
                             ' Session values are written only after the update succeeded, so
                             ' the session never points at selections the database did not
                             ' accept.
-                            Current.Session("CurrentClassID") = Me.CurrentClassID
-                            Current.Session("CurrentSubjectID") = Me.CurrentSubjectID
+                            Current.Session("CurrentClassID") = comm.Parameters("@CurrentClassID").Value
+                            Current.Session("CurrentSubjectID") = Me.SelectedSubject
                             Current.Session("CurrentGradeLevelID") = Me.GradeLevelID
                             Current.Session("SchoolID") = Me.SchoolID
                         Else
@@ -553,6 +553,7 @@ Public Class ProfileData
 
         Catch ex As Exception
             success = False
+            Errormessage = "Problem updating the profile"
         End Try
 
 

@@ -251,7 +251,9 @@ Public Class CoursesController
                 .LoadCourseInfo()
                 Session("Coursename") = .Classname
                 Session("CourseDesc") = .CourseDescription
-                .LoadStudentsTaking()
+                If .TeacherAlreadyTeachesCourse() Then
+                    .LoadStudentsTaking()
+                End If
             End With
             Return View(objCourseData.studentsList)
         Else

@@ -56,7 +56,7 @@ Namespace Controllers
                 strClass = objSubjectsData.SelectedClass
                 Dim tempErrormessage As String = ""
                 If objSubjectsData.AddSubjecttoClass(tempErrormessage) Then
-                    ViewBag.StatusMessage = String.Format("'{0}' will be taught in CLASS by {2} from now on", GetSubjectName(CInt(strsubject)), GetClassName(CInt(strClass)), GetTeacherName)
+                    ViewBag.StatusMessage = String.Format("'{0}' will be taught in '{1}' CLASS by {2} from now on", GetSubjectName(CInt(strsubject)), GetClassName(CInt(strClass)), GetTeacherName)
                 Else
                     ViewBag.StatusMessage = tempErrormessage
                 End If
@@ -94,7 +94,7 @@ Namespace Controllers
                     objSubjectsData.SelectedClass = strClass
                     objSubjectsData.SelectedSubject = strsubject
                     If objSubjectsData.RemoveSubjectFromClass(strMessage) Then
-                        ViewBag.StatusMessage = String.Format("'{0}' will NO LONGER be taught in CLASS by {2} from now on", GetSubjectName(CInt(strsubject)), GetClassName(CInt(strClass)), GetTeacherName)
+                        ViewBag.StatusMessage = String.Format("'{0}' will NO LONGER be taught in '{1}' CLASS by {2} from now on", GetSubjectName(CInt(strsubject)), GetClassName(CInt(strClass)), GetTeacherName)
                     Else
                         ViewBag.StatusMessage = strMessage
                     End If

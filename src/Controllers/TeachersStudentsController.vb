@@ -186,7 +186,7 @@ Public Class TeachersStudentsController
             If lstStudents.Count > 0 Then
                 'strErrors stores all errors (even those generated from the database)
                 Dim strErrors() As String
-                ReDim strErrors(lstStudents.Count)
+                ReDim strErrors(lstStudents.Count - 1)
 
                 Dim iStudentIndex As Integer = 0
                 'b) Loop through and create student accounts for those not yet created
@@ -264,6 +264,7 @@ Public Class TeachersStudentsController
                         conString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & strFilename & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
                         Dim dt As DataTable = Utility.ConvertXSLXtoDataTable(strFilename, conString)
                         ViewBag.Data = dt
+                        objStudentData.LoadStudentsFromXLSandXLSX(strFilename, conString)
                     End If
                 Else
                     ViewBag.Error = "Please Upload Files in .xls, .xlsx or .csv format"
@@ -367,36 +368,57 @@ Public Class TeachersStudentsController
     End Sub
 
     Function GetStudentsData(ByVal iClassID As Integer) As ActionResult
-        Dim objStudentData As StudentData = New StudentData
-        'Get all the classes the teacher teaches
-        objStudentData.LoadTaughtClassesList()
-        Dim objTeacherData As TeacherData = New TeacherData()
-        objTeacherData.TeacherID = CInt(Session("LoggedinTeacherID"))
-        objTeacherData.LoadTeacherInfo()
-        objStudentData.LoadStudentsFromThisSchoolList(objTeacherData.SchoolID)
-        'JSON ACTIONRESULT
-        Return Json(objStudentData.StudentsList, JsonRequestBehavior.AllowGet)
+        If general.ATeacherLoggedIn() Then
+            Dim objStudentData As StudentData = New StudentData
+            'Get all the classes the teacher teaches
+            objStudentData.LoadTaughtClassesList()
+            Dim objTeacherData As TeacherData = New TeacherData()
+            objTeacherData.TeacherID = CInt(Session("LoggedinTeacherID"))
+            objTeacherData.LoadTeacherInfo()
+            objStudentData.LoadStudentsFromThisSchoolList(objTeacherData.SchoolID)
+            'JSON ACTIONRESULT
+            Return Json(objStudentData.StudentsList, JsonRequestBehavior.AllowGet)
+        Else
+            Return RedirectToAction("Index", "Home")
+        End If
     End Function
 
     Function GetStudentsAlreadyinClassData(ByVal iClassID As Integer) As ActionResult
-        Dim objStudentData As StudentData = New StudentData
-        'Get all the classes the teacher teaches
-        objStudentData.LoadTaughtClassesList()
-        objStudentData.LoadStudentsAlreadyinClass(iClassID)
-        'JSON ACTIONRESULT
-        Return Json(objStudentData.StudentsList, JsonRequestBehavior.AllowGet)
+        If general.ATeacherLoggedIn() Then
+            Dim objStudentData As StudentData = New StudentData
+            'Get all the classes the teacher teaches
+            objStudentData.LoadTaughtClassesList()
+            If (New CourseData With {.CourseID = iClassID}).TeacherAlreadyTeachesCourse() Then
+                objStudentData.LoadStudentsAlreadyinClass(iClassID)
+            End If
+            'JSON ACTIONRESULT
+            Return Json(objStudentData.StudentsList, JsonRequestBehavior.AllowGet)
+        Else
+            Return RedirectToAction("Index", "Home")
+        End If
     End Function
     Function GetstudentData(ByVal iStudentID As Integer) As ActionResult
-        Dim objStudentData As StudentData = New StudentData()
-        objStudentData.LoadStudentInfo(iStudentID)
-        Return Json(New With {.Joindate = objStudentData.Joindate}, JsonRequestBehavior.AllowGet)
+        'The administrator's EditStudent page reads the join date here too
+        If general.ATeacherLoggedIn() OrElse general.AnAdminLoggedIn() Then
+            Dim objStudentData As StudentData = New StudentData()
+            objStudentData.LoadStudentInfo(iStudentID)
+            Return Json(New With {.Joindate = objStudentData.Joindate}, JsonRequestBehavior.AllowGet)
+        Else
+            Return RedirectToAction("Index", "Home")
+        End If
     End Function
 
     Function GetStudentsTakingCourse(ByVal iCourseID As Integer) As ActionResult
-        Dim objCourseData As CourseData = New CourseData()
-        objCourseData.CourseID = iCourseID
-        objCourseData.LoadStudentsTaking()
-        Return Json(objCourseData.studentsList, JsonRequestBehavior.AllowGet)
+        If general.ATeacherLoggedIn() Then
+            Dim objCourseData As CourseData = New CourseData()
+            objCourseData.CourseID = iCourseID
+            If objCourseData.TeacherAlreadyTeachesCourse() Then
+                objCourseData.LoadStudentsTaking()
+            End If
+            Return Json(objCourseData.studentsList, JsonRequestBehavior.AllowGet)
+        Else
+            Return RedirectToAction("Index", "Home")
+        End If
     End Function
 End Class
 End Namespace

@@ -121,6 +121,8 @@ Public Class CoursesTests
         Assert.Contains("Students in " & course, page)
         Assert.Contains("About " & course, page)
         Assert.Contains($"<td>{studentID}</td><td>Test</td><td>{lastname}</td>", page)
+        ' Another teacher is not shown this course's students.
+        Assert.DoesNotContain(lastname, Await (Await NewTeacher()).Get("/Courses/ViewCourseStudents/" & id))
 
         Dim details = Await b.Get("/Courses/GetCourseDetails?iCourseID=" & id)
         Assert.Contains($"""Classname"":""{course}""", details)

@@ -122,6 +122,20 @@ Public Class StudentsTests
     End Function
 
     <Fact>
+    Public Async Function StudentLookupsNeedTheCoursesTeacher() As Task
+        Dim t = Await TeacherWithCourse()
+        Dim id = Await CreateStudent(t.Item1, Unique("Pupil"))
+        Dim courseID = Await Enrol(t.Item1, t.Item2, id)
+        Dim visitor As New Browser()
+        For Each path In {$"GetStudentsTakingCourse?iCourseID={courseID}", $"GetstudentData?iStudentID={id}",
+                          "GetStudentsData?iClassID=0", $"GetStudentsAlreadyinClassData?iClassID={courseID}"}
+            Await visitor.Get("/TeachersStudents/" & path)
+            Assert.Equal("/", visitor.Url)
+        Next
+        Assert.Equal("[]", Await (Await NewTeacher()).Get($"/TeachersStudents/GetStudentsTakingCourse?iCourseID={courseID}"))
+    End Function
+
+    <Fact>
     Public Async Function TeacherListsStudentsInOwnCourses() As Task
         Dim t = Await TeacherWithCourse()
         Dim teacher = t.Item1
@@ -151,19 +165,21 @@ Public Class StudentsTests
     <Fact>
     Public Async Function TeacherCreatesStudentsFromWorkbook() As Task
         Dim teacher = Await NewTeacher()
-        Dim names = {Unique("Xls"), Unique("Xls")}
-        Dim page = Await teacher.Upload("/TeachersStudents/ImportExcel", names(0) & ".xls", Workbook(False,
-            {"Firstname", "Lastname", "JoinDate", "School"},
-            {"Amy", names(0), "9/1/2024", "Lakeside High School"},
-            {"Ben", names(1), "9/2/2024", "Riverside Middle School"}))
-        Assert.Contains($"<td>Amy</td><td>{names(0)}</td>", page)
-        page = Await teacher.Post("/TeachersStudents/BulkCreateStudents")
-        For Each lastname In names
-            Dim m = Regex.Match(page, $"Student account created for \w+ {lastname}. Login ID: (\d+)")
-            Assert.True(m.Success, page)
-            Dim student As New Browser()
-            Await student.LogIn("STUDENT", Integer.Parse(m.Groups(1).Value), lastname)
-            Assert.Equal("/Students", student.Url)
+        For Each xlsx In {False, True}
+            Dim names = {Unique("Xls"), Unique("Xls")}
+            Dim page = Await teacher.Upload("/TeachersStudents/ImportExcel", names(0) & If(xlsx, ".xlsx", ".xls"), Workbook(xlsx,
+                {"Firstname", "Lastname", "JoinDate", "School"},
+                {"Amy", names(0), "9/1/2024", "Lakeside High School"},
+                {"Ben", names(1), "9/2/2024", "Riverside Middle School"}))
+            Assert.Contains($"<td>Amy</td><td>{names(0)}</td>", page)
+            page = Await teacher.Post("/TeachersStudents/BulkCreateStudents")
+            For Each lastname In names
+                Dim m = Regex.Match(page, $"Student account created for \w+ {lastname}. Login ID: (\d+)")
+                Assert.True(m.Success, page)
+                Dim student As New Browser()
+                Await student.LogIn("STUDENT", Integer.Parse(m.Groups(1).Value), lastname)
+                Assert.Equal("/Students", student.Url)
+            Next
         Next
     End Function
 

@@ -111,7 +111,7 @@ Public Class TeacherAreaTests
         Assert.Contains("""GradeLevel"":""Grade 9""", Await b.Get("/Subjects/GetSubjectData?iSubjectID=" &
                         Regex.Match(subjects, """Text"":""Biology"",""Value"":""(\d+)""").Groups(1).Value))
         Dim page = Await TeachSubject(b, "Science", "Biology")
-        Assert.Matches("&#39;Biology&#39; will be taught in CLASS by Test Teacher\w+ from now on", page)
+        Assert.Matches("&#39;Biology&#39; will be taught in &#39;Science&#39; CLASS by Test Teacher\w+ from now on", page)
         Assert.Contains("&#39;Biology&#39; is already taught in &#39;Science&#39; class by you", Await TeachSubject(b, "Science", "Biology"))
     End Function
 
@@ -125,7 +125,7 @@ Public Class TeacherAreaTests
         Dim subjectID = Regex.Match(taught, """Text"":""Geometry"",""Value"":""(\d+)""").Groups(1).Value
         Assert.DoesNotContain("Algebra", taught)
         Dim page = Await b.Post("/Subjects/RemoveSubjectFromClass", "SelectedClass", classID, "SelectedSubject", subjectID)
-        Assert.Matches("&#39;Geometry&#39; will NO LONGER be taught in CLASS by Test Teacher\w+ from now on", page)
+        Assert.Matches("&#39;Geometry&#39; will NO LONGER be taught in &#39;Mathematics&#39; CLASS by Test Teacher\w+ from now on", page)
         Assert.DoesNotContain("Geometry", Await b.Get("/Subjects/ViewSubjects"))
         page = Await b.Post("/Subjects/RemoveSubjectFromClass", "SelectedClass", classID, "SelectedSubject", "")
         Assert.Contains("BOTH Class AND Subject MUST be selected", page)
