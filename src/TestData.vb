@@ -76,7 +76,7 @@ Public Class TestData
                                 Me.TestID = .ExecuteScalar()
                                 If Me.TestID > 0 Then
                                     AddTestsAssessmentsEntry()
-                                    Me.Successmessage = "Test created successfully"
+                                    If String.IsNullOrEmpty(Me.Errormessage) Then Me.Successmessage = "Test created successfully"
                                 Else
                                     Me.Errormessage = "Problem while creating test"
                                 End If
@@ -295,7 +295,7 @@ Public Class TestData
                 End Using
             End Using
         Catch ex As Exception
-
+            Me.Errormessage = "Problem while getting list of tests"
         End Try
 
     End Sub
@@ -405,6 +405,51 @@ Public Class TestData
         End Try
 
     End Function
+    Public Function UpdateTest() As Boolean
+        Dim sConnection As String = Configuration.ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
+        UpdateTest = False
+        Try
+
+            Using oConnection As New SqlClient.SqlConnection(sConnection)
+
+                Dim sQuery As String = <![CDATA[
+                    UPDATE Tests SET Testname=@Testname,Description=@Description,Startdate=@Startdate,Starttime=@Starttime,Endtime=@Endtime,Updated=@Updated WHERE TestID=@TestID AND TeacherID=@TeacherID 
+                    ]]>.Value
+                Using oCommand As New SqlClient.SqlCommand
+                    With oCommand
+                        .Connection = oConnection
+                        .Connection.Open()
+                        .CommandText = sQuery
+
+                        .Parameters.AddWithValue("@TeacherID", Integer.Parse(System.Web.HttpContext.Current.Session("LoggedInTeacherID")))
+                        .Parameters.AddWithValue("@TestID", Me.TestID)
+                        .Parameters.AddWithValue("@Testname", Me.Testname)
+                        If Me.Description Is Nothing Then
+                            .Parameters.AddWithValue("@Description", DBNull.Value)
+                        Else
+                            .Parameters.AddWithValue("@Description", Me.Description)
+                        End If
+                        .Parameters.AddWithValue("@Startdate", Me.Testdate)
+                        .Parameters.AddWithValue("@Starttime", Me.Starttime)
+                        .Parameters.AddWithValue("@Endtime", Me.Endtime)
+                        .Parameters.AddWithValue("@Updated", DateTime.Today.Date)
+
+                        If .ExecuteNonQuery > 0 Then
+
+                            UpdateTest = True
+                        Else
+
+                            Me.Errormessage = "Problem while updating test"
+                        End If
+                    End With
+                End Using
+            End Using
+        Catch ex As Exception
+            Me.Errormessage = "Problem while updating test"
+
+        End Try
+
+    End Function
     Friend Sub LoadCompletedUnScoredTests()
 
         Try
@@ -413,7 +458,7 @@ Public Class TestData
             Using oConnection As New SqlClient.SqlConnection(sConnection)
 
                 Dim sQuery As String = <![CDATA[
-                                SELECT Tests.TestID,Testname FROM Tests INNER JOIN StudentsTests
+                                SELECT DISTINCT Tests.TestID,Testname FROM Tests INNER JOIN StudentsTests
                                 ON Tests.TestID=StudentsTests.TestID WHERE StudentsTests.TeacherID=@TeacherID
                                 AND (TestCompletedDate IS NOT NULL) AND 
                                 (ScoreOutof100 IS NULL OR ScoreOutof100=0.0)
@@ -548,7 +593,7 @@ AND TestCompletedDate IS  NULL)>=1
                 End Using
             End Using
         Catch ex As Exception
-
+            Me.Errormessage = "Problem while getting list of students to assign"
         End Try
 
     End Sub

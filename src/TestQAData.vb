@@ -414,8 +414,9 @@ Public Class TestQAData
 
                 Dim constr As String = System.Configuration.ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
                 Using oConn As New SqlConnection(constr)
-                    ' There is one INSERT per row on a single connection, with no transaction. If
-                    ' a row fails, the rows already inserted stay and the loop stops at the catch.
+                    ' There is one INSERT per row on a single connection, in one transaction. If
+                    ' a row fails, the loop stops at the catch before the commit, so no row stays.
+                    Dim oTrans As SqlTransaction = Nothing
                     For Each dr As System.Data.DataRow In dt.Rows
                         Dim sqlquery As String
                         sqlquery = <![CDATA[
@@ -425,11 +426,13 @@ Public Class TestQAData
                         Using cmd As New SqlCommand()
                             With cmd
                                 .Connection = oConn
-                                ' The connection is opened on the first row only and reused for
-                                ' the rest.
+                                ' The connection and its transaction are opened on the first row
+                                ' only and reused for the rest.
                                 If .Connection.State = ConnectionState.Closed Then
                                     .Connection.Open()
+                                    oTrans = oConn.BeginTransaction()
                                 End If
+                                .Transaction = oTrans
                                 .CommandText = sqlquery
                                 ' Test, assessment and student come from the session, not from
                                 ' this object's properties, and are the same for every row.
@@ -455,6 +458,7 @@ Public Class TestQAData
 
                         End Using
                     Next
+                    oTrans.Commit()
 
                 End Using
 

@@ -326,20 +326,26 @@ Public Class TestSessionController
 
     <HttpPost()>
     Function TestComplete(ByVal objTestQAData As TestQAData, ByVal button As String) As ActionResult
-        With objTestQAData
-            .TestID = Session("SelectedTest")
-            .AssessmentID = Session("SelectedAssessment")
-            .StudentID = Session("LoggedinStudentID")
-            '1. insert data into DB
-            .SaveTest()
-            '2. Mark completed
-            .MarkTestCompletedbyStudent()
-        End With
-        ViewBag.Submitted = True
-        '3. Clear all sessions
-        Session.Clear()
-        Session.Abandon()
-        Return View(objTestQAData)
+        If general.AStudentLoggedIn() Then
+            With objTestQAData
+                .TestID = Session("SelectedTest")
+                .AssessmentID = Session("SelectedAssessment")
+                .StudentID = Session("LoggedinStudentID")
+                '1. insert data into DB
+                .SaveTest()
+                '2. Mark completed
+                .MarkTestCompletedbyStudent()
+            End With
+            ViewBag.Submitted = True
+            '3. Clear all sessions
+            Session.Clear()
+            Session.Abandon()
+            Return View(objTestQAData)
+        Else
+            TempData("LoginPageFor") = "STUDENTS"
+            TempData("PostLoginDestination") = "TestTaking/Preliminaries"
+            Return RedirectToAction("Index", "Login")
+        End If
     End Function
 End Class
 End Namespace

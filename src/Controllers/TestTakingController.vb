@@ -103,6 +103,8 @@ Public Class TestTakingController
                             .LoadAnswerForQuestion()
                         End If
                     End With
+                    Session("CurrentS") = Session("qStart")
+                    Session("CurrentE") = Session("qEnd")
                     Session("TestQAData") = ThisData
                     Return View("TestPage", ThisData)
                 Else
@@ -130,6 +132,9 @@ Public Class TestTakingController
             Session("CurrentE") = Session("qEnd")
 
             With objTestQAData
+                .TestID = Session("SelectedTest")
+                .AssessmentID = Session("SelectedAssessment")
+                .StudentID = Session("LoggedinStudentID")
                 .LoadTestInfo()
                 .LoadAssessmentInfo()
 
@@ -151,6 +156,7 @@ Public Class TestTakingController
     Function TestPage() As ActionResult
         If AStudentLoggedIn() Then
             Dim oTestQA As TestQAData = Session("TestQAData")
+            If oTestQA Is Nothing Then Return RedirectToAction("Preliminaries")
 
             If Not Request("button") Is Nothing Then
                 Select Case Request("button").ToString.ToLower
@@ -158,19 +164,17 @@ Public Class TestTakingController
                         If Session("qStart") <> 1 Then
                             Session("qstart") -= 10
                         End If
-                        If Session("qEnd") <> 10 Then
-                            Session("qEnd") -= 10
-                        End If
+                        Session("qEnd") = Math.Min(Session("qstart") + 9, Session("TotalQuestions"))
                     Case "next"
-                        If Session("qStart") <> 20 Then Session("qstart") += 10
-                        If Session("qEnd") <> 30 Then Session("qEnd") += 10
+                        If Session("qStart") + 10 <= Session("TotalQuestions") Then Session("qstart") += 10
+                        Session("qEnd") = Math.Min(Session("qstart") + 9, Session("TotalQuestions"))
 
                 End Select
 
                 Session("CurrentS") = Session("qstart")
                 Session("CurrentE") = Session("qEnd")
 
-            Else
+            ElseIf Not Request("page") Is Nothing Then
                 Dim iPageNo As Integer = Integer.Parse(Request("page"))
                 With oTestQA
                     .LoadQuestion(iPageNo)
@@ -199,28 +203,28 @@ Public Class TestTakingController
                         If Session("qStart") <> 1 Then
                             Session("qstart") -= 10
                         End If
-                        If Session("qEnd") <> 10 Then
-                            Session("qEnd") -= 10
-                        End If
+                        Session("qEnd") = Math.Min(Session("qstart") + 9, Session("TotalQuestions"))
                     Case "next"
-                        If Session("qStart") <> 20 Then Session("qstart") += 10
-                        If Session("qEnd") <> 30 Then Session("qEnd") += 10
+                        If Session("qStart") + 10 <= Session("TotalQuestions") Then Session("qstart") += 10
+                        Session("qEnd") = Math.Min(Session("qstart") + 9, Session("TotalQuestions"))
                 End Select
 
                 Session("CurrentS") = Session("qstart")
                 Session("CurrentE") = Session("qEnd")
 
-            Else
+            ElseIf Not Request("page") Is Nothing Then
                 Session("qstart") = Session("CurrentS")
                 Session("qEnd") = Session("CurrentE")
 
                 Dim iPageNo As Integer = Integer.Parse(Request("page"))
                 With objTestQAData
+                    .AssessmentID = Session("SelectedAssessment")
                     .LoadQuestion(iPageNo)
                     If String.IsNullOrEmpty(.Errormessage) Then
                         .LoadAnswerForQuestion()
                     End If
                 End With
+                Return View(objTestQAData)
 
             End If
 

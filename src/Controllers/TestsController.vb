@@ -146,14 +146,10 @@ Public Class TestsController
             With objTestData
                 .TestID = .SelectedTest
                 .TeacherID = Session("LoggedinteacherID")
-                If .TestValidforRemoval() = True Then
-                    If .RemoveTest() = True Then
-                        ViewBag.StatusMessage = "Removed this test from your list"
-                    Else
-                        ViewBag.StatusMessage = .Errormessage
-                    End If
+                If .UpdateTest() = True Then
+                    ViewBag.StatusMessage = "Test updated successfully"
                 Else
-                    ViewBag.StatusMessage = objTestData.Errormessage
+                    ViewBag.StatusMessage = .Errormessage
                 End If
                 .LoadTestsList()
             End With
@@ -288,7 +284,7 @@ Public Class TestsController
                     End If
 
                 Else  ''Test is not valid to assign..show validation error
-                    objTestData.Errormessage = "A test must have at least one assessments in it.  This test has none.  Please add some assessments to it first"
+                    If String.IsNullOrEmpty(objTestData.Errormessage) Then objTestData.Errormessage = "A test must have at least one assessments in it.  This test has none.  Please add some assessments to it first"
                 End If
             End With
 

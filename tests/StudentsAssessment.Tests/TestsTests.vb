@@ -1,5 +1,5 @@
 ''' <summary>
-''' Tests (issue 12, all jobs but 2): a teacher creates a test, generates its code, assigns, removes
+''' Tests (issue 12, all jobs but 2): a teacher creates a test, generates its code, assigns, edits, removes
 ''' and reviews tests; a student takes a test, pages through its questions and leaves.
 ''' </summary>
 Public Class TestsTests
@@ -168,14 +168,23 @@ Public Class TestsTests
         Assert.Equal("This test is already assigned to atleast one student.  It cannot be removed.", Message(page))
         Assert.Contains($">{s.Test}</option>", page)
 
-        ' EditTest's POST removes the test as RemoveTest does.
-        For Each action In {"RemoveTest", "EditTest"}
-            Dim name = Unique("Test")
-            Await CreateTest(s.Teacher, name, s.AssessmentID)
-            page = Await s.Teacher.Post($"/Tests/{action}", "SelectedTest", OptionValue(Await s.Teacher.Get($"/Tests/{action}"), name))
-            Assert.Equal("Removed this test from your list", Message(page))
-            Assert.DoesNotContain(name, page)
-        Next
+        Dim name = Unique("Test")
+        Await CreateTest(s.Teacher, name, s.AssessmentID)
+        page = Await s.Teacher.Post("/Tests/RemoveTest", "SelectedTest", OptionValue(Await s.Teacher.Get("/Tests/RemoveTest"), name))
+        Assert.Equal("Removed this test from your list", Message(page))
+        Assert.DoesNotContain(name, page)
+    End Function
+
+    <Fact>
+    Public Async Function EditsATest() As Task
+        Dim s = Await Setup.Make()
+        Dim name = Unique("Test"), edited = Unique("Test")
+        Await CreateTest(s.Teacher, name, s.AssessmentID)
+        Dim id = OptionValue(Await s.Teacher.Get("/Tests/EditTest"), name)
+        Dim page = Await s.Teacher.Post("/Tests/EditTest", "SelectedTest", id, "Testname", edited, "Description", "Edited", "Testdate", Today, "Starttime", "11:00", "Endtime", "12:00")
+        Assert.Equal("Test updated successfully", Message(page))
+        Assert.Contains($">{edited}</option>", page)
+        Assert.Contains($"""Testname"":""{edited}"",""Description"":""Edited""", Await s.Teacher.Get($"/Tests/GetTestData?iTestID={id}"))
     End Function
 
     <Fact>
@@ -235,6 +244,8 @@ Public Class TestsTests
         Assert.Equal("/TestTaking/Preliminaries", s.Student.Url)
         Assert.Equal("The entered test code is not valid.  Please verify from your teacher", Message(page))
         Assert.DoesNotContain("SelectedAssessment", page)
+        ' Nor do the questions open without the code.
+        Assert.DoesNotContain(s.Stems(0), Await s.Student.Post("/TestTaking/TestStart", "TestID", s.TestID, "AssessmentID", s.AssessmentID.ToString(), "StudentID", s.StudentID.ToString()))
 
         ' Each question shows the answer given when the student comes back to it.
         Await s.StartTest()
@@ -289,7 +300,9 @@ Public Class TestsTests
         page = Await s.Student.Get("/TestTaking/TestPage?page=3")
         Assert.Contains($"Question 3: <strong>{s.Stems(2)}</strong>", page)
         Assert.Contains("<li>Choice 4</li>", page)
-        Assert.DoesNotContain("page=1""", Await s.Student.Get("/TestTaking/TestPage?button=next"))
+        Assert.Contains($"Question 2: <strong>{s.Stems(1)}</strong>", Await s.Student.Post("/TestTaking/TestPage", "page", "2"))
+        ' Four questions fill the first range of ten, which next keeps.
+        Assert.Contains("page=4""", Await s.Student.Get("/TestTaking/TestPage?button=next"))
         Assert.Contains("page=1""", Await s.Student.Get("/TestTaking/TestPage?button=prev"))
     End Function
 
@@ -299,6 +312,8 @@ Public Class TestsTests
         Assert.Contains("No test is assigned to you", Await b.Get("/TestTaking/Preliminaries"))
         Await b.Get("/TestTaking/LeaveTest")
         Assert.Equal("/", b.Url)
+        Assert.DoesNotContain("Your answers have been submitted", Await b.Post("/TestSession/TestComplete", "button", "submit"))
+        Assert.Equal("/Login", b.Url)
         Await b.Get("/TestTaking/Preliminaries")
         Assert.Equal("/Login", b.Url)
     End Function
