@@ -259,8 +259,7 @@ Public Class BulkLoadQuestionAnswers
     End Sub
     ''' <summary>
     ''' Saves the question and then its answers. Nothing is inserted when QuestionAlreadyExists
-    ''' returns True. Any error is swallowed and leaves Successmessage and Errormessage as they
-    ''' were.
+    ''' returns True. Any error clears Successmessage and sets Errormessage.
     ''' </summary>
     Sub SaveQuestionAnswer()
         Try
@@ -302,10 +301,11 @@ Public Class BulkLoadQuestionAnswers
                                         QuestionID = .ExecuteScalar
 
                                         ' Each pass writes one Answers row that is linked to the
-                                        ' new QuestionID. The choice is picked by answerID.
+                                        ' new QuestionID. The choice is picked by answerID, and an
+                                        ' empty choice is skipped.
                                         For answerID = 1 To 4
 
-                                            If Not String.IsNullOrEmpty(AnswerData.Choice1Text) Then
+                                            If Not String.IsNullOrEmpty(Choose(answerID, AnswerData.Choice1Text, AnswerData.Choice2Text, AnswerData.Choice3Text, AnswerData.Choice4Text)) Then
                                                 ' A new command is created each pass so its
                                                 ' parameter list starts empty.
                                                 Using cmd1 As New SqlClient.SqlCommand
@@ -357,7 +357,8 @@ Public Class BulkLoadQuestionAnswers
                 Errormessage = "Question already exists"
             End If
         Catch ex As Exception
-
+            Successmessage = ""
+            Errormessage = "Question and answers could not be saved"
         End Try
 
     End Sub
@@ -373,7 +374,7 @@ Public Class BulkLoadQuestionAnswers
             Using conn As New SqlClient.SqlConnection(connString)
 
                 Dim cquery = <![CDATA[
-                    SELECT TOP 1 QuestionID FROM Questions WHERE TeacherID=@TeacherID AND QuestionStem LIKE @QuestionStem
+                    SELECT TOP 1 QuestionID FROM Questions WHERE TeacherID=@TeacherID AND QuestionStem=@QuestionStem
                     ]]>.Value
 
                 Using cmd As New SqlClient.SqlCommand

@@ -583,7 +583,7 @@ Public Class QuestionData
             Dim strConnString As String = ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
             Using objConnection As New SqlConnection(strConnString)
                 Dim strSQL As String = <a><![CDATA[
-                    SELECT TOP 1 QuestionID FROM Questions WHERE TeacherID=@TeacherID AND QuestionStem LIKE @QuestionStem
+                    SELECT TOP 1 QuestionID FROM Questions WHERE TeacherID=@TeacherID AND QuestionStem=@QuestionStem
                     ]]></a>.Value
 
                 Using objCommand As New SqlCommand
@@ -645,6 +645,7 @@ Public Class QuestionData
             End Using
         Catch ex As Exception
             bSuccess = False
+            ErrorMessage = "Question could not be created"
         End Try
         Return bSuccess
     End Function
@@ -671,7 +672,7 @@ Public Class QuestionData
                         .Parameters.AddWithValue("@QuestionID", QuestionID)
                         .Parameters.AddWithValue("@Description", Explanation)
 
-                        objCommand1.ExecuteNonQuery()
+                        bSuccess = objCommand1.ExecuteNonQuery() > 0
                     End With
                 End Using
             End Using
@@ -801,7 +802,7 @@ Public Class QuestionData
                                     .GradeLevelID = Integer.Parse(reader("GradeLevelID"))
                                     .Standard.StandardID = Integer.Parse(reader("StandardID"))
                                     .Standard.LoadStandardInfoForID()
-                                    .QuestionStem_Updated = Me.QuestionStem
+                                    .QuestionStem_Updated = .QuestionStem
                                 End With
                                 QuestionsList.Add(objQuestion)
                             Loop
@@ -852,7 +853,7 @@ Public Class QuestionData
                                     .GradeLevelID = Integer.Parse(reader("GradeLevelID"))
                                     .Standard.StandardID = Integer.Parse(reader("StandardID"))
                                     .Standard.LoadStandardInfoForID()
-                                    .QuestionStem_Updated = Me.QuestionStem
+                                    .QuestionStem_Updated = .QuestionStem
                                 End With
                                 QuestionsList.Add(objQuestion)
                             Loop
@@ -1712,6 +1713,7 @@ Public Class QuestionData
                 End Using
 
             Catch ex As Exception
+                ErrorMessage = "Problem adding answers to question"
             End Try
 
         Catch ex As Exception

@@ -211,6 +211,7 @@ Public Class QuestionBankController
             objTeacherData.LoadTeacherInfo()
             If objQuestionData.AddQuestion(objTeacherData) Then
                 objQuestionData.AddAnswer()
+                TempData("Message") = objQuestionData.ErrorMessage
                 general.LoadQuestionBankLists(objQuestionData)
                 Return RedirectToAction("Index")
             Else
@@ -356,6 +357,7 @@ Public Class QuestionBankController
                         'Even though the purpose is to save into Questions and Answers, convert Excel to Datatable then reformat here so that the user can see it and select appropriate format before uploading
                         Dim dtTable As DataTable = Utility.ConvertXSLXtoDataTable(fileLocation, excel_connection_string)
                         ViewBag.Data = dtTable
+                        objBulkLoadQAs.LoadQuestionsFromXLSandXLSX1(fileLocation, excel_connection_string)
                     End If
                 Else
                     ViewBag.Error = "Please Upload Files in .xls, .xlsx or .csv format"
@@ -401,10 +403,14 @@ Public Class QuestionBankController
         End If
         Return RedirectToAction("Index")
     End Function
-    Function GetQuestionInfo(iQuestionID As Integer) As JsonResult
-        Dim objQuestionData As New QuestionData With {.QuestionID = iQuestionID}
-        objQuestionData.LoadQuestionInfoForDisplay()
-        Return Json(New With {.QuestionID = objQuestionData.QuestionIDStr, .QuestionStem = objQuestionData.QuestionStem, .QuestionType = objQuestionData.QuestionTypename}, JsonRequestBehavior.AllowGet)
+    Function GetQuestionInfo(iQuestionID As Integer) As ActionResult
+        If ATeacherLoggedIn() Then
+            Dim objQuestionData As New QuestionData With {.QuestionID = iQuestionID}
+            objQuestionData.LoadQuestionInfoForDisplay()
+            Return Json(New With {.QuestionID = objQuestionData.QuestionIDStr, .QuestionStem = objQuestionData.QuestionStem, .QuestionType = objQuestionData.QuestionTypename}, JsonRequestBehavior.AllowGet)
+        Else
+            Return RedirectToAction("Index", "Home")
+        End If
     End Function
 End Class
 End Namespace

@@ -36,6 +36,10 @@ Public Class QuestionBankTests
         Assert.Equal("one|two ✓|three|four", Await Answers(b, Rows(page).Single().Item1))
         ' The create panel on the bank page is the same form.
         Assert.Contains("<form action=""/QuestionBank/CreateQuestion""", page)
+        ' A single choice question with no choice marked saves no answers, and the bank says so.
+        page = Await b.Post("/QuestionBank/CreateQuestion", "SelectedStandard", "1", "SelectedQType", "3", "QuestionStem", Unique("Which is one? "),
+                            "Choice1Text", "one", "Choice2Text", "two", "Choice3Text", "three", "Choice4Text", "four")
+        Assert.Contains("Problem adding answers to question", page)
     End Function
 
     <Fact>
@@ -192,6 +196,22 @@ Public Class QuestionBankTests
     End Function
 
     <Fact>
+    Public Async Function UploadsQuestionsFromAnXlsxWorkbook() As Task
+        Dim b = (Await TeacherWithProfile()).Item1
+        Dim stem = Unique("Pick? ")
+        Dim header = {"Question Stem", "Description", "QuestionType", "Standard", "Answer", "Correct?"}
+        Await b.Upload("/QuestionBank/ImportExcel", Unique("Questions") & ".xlsx", Workbook(True, header,
+            {stem, "Sums", "Single Choice", "Writing", "3", Nothing},
+            {stem, "Sums", "Single Choice", "Writing", Nothing, Nothing},
+            {stem, "Sums", "Single Choice", "Writing", "4", "Yes"}))
+        Await b.Post("/QuestionBank/BulkUploadQAs")
+        Dim list = Rows(Await b.Get("/QuestionBank/Index"))
+        Assert.Equal({stem}, list.Select(Function(r) r.Item2))
+        ' A question with fewer than four choices saves just its choices.
+        Assert.Equal("3|4 ✓", Await Answers(b, list(0).Item1))
+    End Function
+
+    <Fact>
     Public Async Function AddsAQuestionToAnAssessment() As Task
         Dim b = (Await TeacherWithProfile()).Item1
         Dim stem = Unique("Assessed? ")
@@ -213,6 +233,8 @@ Public Class QuestionBankTests
     Public Async Function BankNeedsATeacherWithProfile() As Task
         Dim visitor As New Browser()
         Await visitor.Get("/QuestionBank/CreateQuestion")
+        Assert.Equal("/", visitor.Url)
+        Await visitor.Get("/QuestionBank/GetQuestionInfo?iQuestionID=1")
         Assert.Equal("/", visitor.Url)
         Dim b = Await NewTeacher()
         Dim page = Await b.Get("/QuestionBank/Index")
