@@ -211,6 +211,36 @@ Public Class CourseData
         End Try
         Return succ
     End Function
+    Function UpdateCourse() As Boolean
+        Dim succ As Boolean = False
+        Dim cs = ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
+        Try
+            Using connection As New SqlClient.SqlConnection(cs)
+                Dim query As String = New XCData("
+                    UPDATE Courses SET Classname=@Classname, Description=@Description, Startdate=@Startdate, Enddate=@Enddate
+                    WHERE CourseId=@CourseID and @TeacherID IN (SELECT TeacherID FROM TeachersCourses WHERE CourseID=@CourseID)
+                    ").Value
+                Using cmd As New SqlClient.SqlCommand
+                    cmd.Connection = connection
+                    With cmd
+                        .Connection.Open()
+                        .CommandText = query
+                        .Parameters.AddWithValue("@TeacherID", Integer.Parse(HttpContext.Current.Session("LoggedInTeacherID")))
+                        .Parameters.AddWithValue("@CourseID", CourseID)
+                        .Parameters.AddWithValue("@Classname", Classname)
+                        .Parameters.AddWithValue("@Description", CourseDescription)
+                        .Parameters.AddWithValue("@Startdate", Startdate)
+                        .Parameters.AddWithValue("@Enddate", Enddate)
+                        succ = .ExecuteNonQuery > 0
+                    End With
+                End Using
+            End Using
+        Catch ex As Exception
+            succ = False
+        End Try
+        If Not succ Then Errormessage = "Course could not be updated"
+        Return succ
+    End Function
     Private Function RemoveTeachersCoursesEntry() As Boolean
         Dim succ As Boolean = False
         Dim cs = ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString

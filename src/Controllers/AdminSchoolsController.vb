@@ -241,7 +241,6 @@ Public Class AdminSchoolsController
     <HttpPost>
     Function RemoveStudent(objStudentData As StudentData) As ActionResult
         If general.AnAdminLoggedIn = True Then
-            objStudentData.LoadStudentsList()
             Dim studentname As String = general.GetStudentName(objStudentData.SelectedStudent)
             Dim intStudentID As Integer = CInt(Integer.Parse(objStudentData.SelectedStudent))
             If intStudentID > 0 Then
@@ -253,6 +252,7 @@ Public Class AdminSchoolsController
                     ViewBag.StatusMessage = strError
                 End If
             End If
+            objStudentData.LoadStudentsList()
             Return View(objStudentData)
         Else
             Return RedirectToAction("Index", "Home")

@@ -100,9 +100,6 @@ Namespace Controllers
         <HttpPost> _
         Function RemoveTeacher(ByVal objTeacherData As TeacherData) As ActionResult
             If general.AnAdminLoggedIn = True Then
-                ' The posted model does not carry the teacher list, so it is reloaded for the
-                ' view's selection list.
-                objTeacherData.LoadTeachersList()
                 ' The name is read before the removal, while the record still exists, so the
                 ' status line can show it afterwards.
                 Dim strTeacherName As String = general.GetTeacherName(CInt(objTeacherData.SelectedTeacher))
@@ -116,6 +113,9 @@ Namespace Controllers
                         ViewBag.StatusMessage = strErr
                     End If
                 End If
+                ' The posted model does not carry the teacher list, so it is reloaded for the
+                ' view's selection list, after the removal.
+                objTeacherData.LoadTeachersList()
                 Return View(objTeacherData)
             Else
                 Return RedirectToAction("Index", "Home")

@@ -78,7 +78,6 @@ Public Class ClassesController
     <HttpPost()>
     Public Function RemoveClass(objClassData As ClassData) As ActionResult
         If ATeacherLoggedIn() Then
-            objClassData.LoadTaughtClassesList()
 
             If IsNumeric(objClassData.NumCreditHrs) Then
                 Dim intClassID As String = objClassData.SelectedClass
@@ -97,6 +96,7 @@ Public Class ClassesController
             Else
                 ViewBag.StatusMessage = "Number of credit hours must be numeric"
             End If
+            objClassData.LoadTaughtClassesList()
 
             Return View(objClassData)
         Else

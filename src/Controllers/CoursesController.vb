@@ -163,18 +163,13 @@ Public Class CoursesController
                 .CourseID = .SelectedCourse
                 .TeacherID = Session("LoggedinteacherID")
                 If .CourseExistsByID Then
-                    .LoadTaughtSubjects()
-                    If .lstTaughtSubjects.Count = 0 Then
-                        If .RemoveCourse Then
-                            ViewBag.StatusMessage = "Removed this course from your list"
-                        Else
-                            ViewBag.StatusMessage = .Errormessage
-                        End If
+                    If .UpdateCourse Then
+                        ViewBag.StatusMessage = "Course has been updated successfully"
                     Else
-                        ViewBag.StatusMessage = "This course has subjects in it which must be removed first before removing the course itself"
+                        ViewBag.StatusMessage = .Errormessage
                     End If
                 Else
-                    ViewBag.StatusMessage = "The course you wanted to remove does not exist"
+                    ViewBag.StatusMessage = "The course you wanted to edit does not exist"
                 End If
                 .LoadTaughtCoursesForDDL()
             End With

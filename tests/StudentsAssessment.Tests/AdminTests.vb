@@ -39,6 +39,7 @@ Public Class AdminTests
         Assert.Equal(id.ToString(), OptionValue(form, "Test " & lastname))
         Dim page = Await b.Post("/AdminTeachers/RemoveTeacher", "SelectedTeacher", id.ToString(), "SelectedTeacher", "0")
         Assert.Contains($"Selected TEACHER is REMOVED 'Test {lastname}'  from SYSTEM", Shown(page))
+        Assert.DoesNotContain($">Test {lastname}</option>", page)
         Assert.Contains("No account matches", Await New Browser().LogIn("TEACHER", id, lastname))
     End Function
 
@@ -131,6 +132,7 @@ Public Class AdminTests
         form = Await b.Get("/AdminSchools/RemoveStudent")
         page = Await b.Post("/AdminSchools/RemoveStudent", "SelectedStudent", OptionValue(form, "Test " & lastname), "SelectedStudent", "0")
         Assert.Contains($"Selected SUBJECT is REMOVED 'Test {lastname}'  from SYSTEM", Shown(page))
+        Assert.DoesNotContain($">Test {lastname}</option>", page)
         Assert.Contains("No account matches", Await New Browser().LogIn("STUDENT", id, lastname))
     End Function
 

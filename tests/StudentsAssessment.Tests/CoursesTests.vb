@@ -91,19 +91,36 @@ Public Class CoursesTests
     <Fact>
     Public Async Function TeacherRemovesCourse() As Task
         Dim b = Await NewTeacher()
-        For Each action In {"RemoveCourses", "Editcourse"}
-            Dim course = (Await AddCourse(b, "Science - Biology")).Item2
-            Dim id = OptionValue(Await b.Get("/Courses/" & action), course)
-            ' A course that still teaches a subject stays.
-            Assert.Contains("This course has subjects in it which must be removed first", Await b.Post("/Courses/" & action, "SelectedCourse", id))
-            Dim subjects = Await b.Post("/Courses/RemoveSubjects", "SelectedCourse", id)
-            Await b.Post("/Courses/RemoveSubjects", "SelectedCourse", id, "SelectedSubject", OptionValue(subjects, "Biology"))
-            Dim page = Await b.Post("/Courses/" & action, "SelectedCourse", id)
-            Assert.Contains("Removed this course from your list", page)
-            Assert.DoesNotContain(course, page)
-            Assert.Equal("", Await CourseRow(b, course))
-            Assert.Contains("The course you wanted to remove does not exist", Await b.Post("/Courses/" & action, "SelectedCourse", id))
-        Next
+        Dim course = (Await AddCourse(b, "Science - Biology")).Item2
+        Dim id = Await CourseID(b, course)
+        ' A course that still teaches a subject stays.
+        Assert.Contains("This course has subjects in it which must be removed first", Await b.Post("/Courses/RemoveCourses", "SelectedCourse", id))
+        Dim subjects = Await b.Post("/Courses/RemoveSubjects", "SelectedCourse", id)
+        Await b.Post("/Courses/RemoveSubjects", "SelectedCourse", id, "SelectedSubject", OptionValue(subjects, "Biology"))
+        Dim page = Await b.Post("/Courses/RemoveCourses", "SelectedCourse", id)
+        Assert.Contains("Removed this course from your list", page)
+        Assert.DoesNotContain(course, page)
+        Assert.Equal("", Await CourseRow(b, course))
+        Assert.Contains("The course you wanted to remove does not exist", Await b.Post("/Courses/RemoveCourses", "SelectedCourse", id))
+    End Function
+
+    <Fact>
+    Public Async Function TeacherEditsCourse() As Task
+        Dim b = Await NewTeacher()
+        Dim course = (Await AddCourse(b, "Science - Biology")).Item2
+        Dim id = OptionValue(Await b.Get("/Courses/Editcourse"), course)
+        Dim edited = Unique("Course")
+        Dim page = Await b.Post("/Courses/Editcourse", "SelectedCourse", id, "Classname", edited, "CourseDescription", "Edited",
+                                "Startdate", "2027-01-04", "Enddate", "2027-05-28")
+        Assert.Contains("Course has been updated successfully", page)
+        Assert.Contains($">{edited}</option>", page)
+        Assert.Contains("Science - Biology", Await CourseRow(b, edited))
+        Dim details = Await b.Get("/Courses/GetCourseDetails?iCourseID=" & id)
+        Assert.Contains($"""Classname"":""{edited}""", details)
+        Assert.Contains("""Description"":""Edited""", details)
+        ' Another teacher cannot change it.
+        Assert.Contains("Course could not be updated", Await (Await NewTeacher()).Post("/Courses/Editcourse", "SelectedCourse", id,
+                        "Classname", "Other", "CourseDescription", "Other", "Startdate", "2027-01-04", "Enddate", "2027-05-28"))
     End Function
 
     <Fact>

@@ -86,6 +86,7 @@ Public Class TeacherAreaTests
         Assert.Equal("2", hours)
         Dim page = Await b.Post("/Classes/RemoveClass", "SelectedClass", classID, "NumCreditHrs", hours)
         Assert.Matches("Successfully REMOVED &#39;History&#39; CLASS FROM Test Teacher\w+&#39;s list of CLASSES", page)
+        Assert.DoesNotContain(">History</option>", page)
         Assert.DoesNotContain("History", Await b.Get("/Classes/ViewClasses"))
     End Function
 
