@@ -32,7 +32,7 @@ Public Module Utility
     ''' Reads the worksheet Sheet1 through the Excel OLE DB provider named in connString. An
     ''' unreadable workbook gives an empty table.
     ''' </summary>
-    Public Function ConvertXSLXtoDataTable(ByVal strFilePath As String, ByVal connString As String) As DataTable
+    Public Function ConvertXLSXtoDataTable(ByVal strFilePath As String, ByVal connString As String) As DataTable
         Dim dt As New DataTable()
         Try
             Using conn As New OleDbConnection(connString)

@@ -102,7 +102,7 @@ Public Class AdminSchoolsController
                     ElseIf extension.Trim() = ".xlsx" Then
                         connString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & path1 & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
                         schoolsdata.LoadSchoolsFromXLSandXLSX(path1, connString)
-                        Dim dt As DataTable = Utility.ConvertXSLXtoDataTable(path1, connString)
+                        Dim dt As DataTable = Utility.ConvertXLSXtoDataTable(path1, connString)
                         ViewBag.Data = dt
                     End If
                 Else

@@ -215,7 +215,7 @@ Namespace Controllers
                             ' The ACE 12.0 provider is used for .xlsx, which Jet cannot open.
                             connectionString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & fileLocation & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
                             objTeacher.LoadTeachersFromXLSandXLSX(fileLocation, connectionString)
-                            Dim dt As DataTable = Utility.ConvertXSLXtoDataTable(fileLocation, connectionString)
+                            Dim dt As DataTable = Utility.ConvertXLSXtoDataTable(fileLocation, connectionString)
                             ViewBag.Data = dt
                         End If
                     Else

@@ -346,7 +346,7 @@ Public Class QuestionBankController
                         'connection String for xls file format.
                         excel_connection_string = Convert.ToString("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=") & fileLocation & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
                         'Even though the purpose is to save into Questions and Answers, convert Excel to Datatable then reformat here so that the user can see it and select appropriate format before uploading
-                        Dim dtTable As DataTable = Utility.ConvertXSLXtoDataTable(fileLocation, excel_connection_string)
+                        Dim dtTable As DataTable = Utility.ConvertXLSXtoDataTable(fileLocation, excel_connection_string)
                         Session("QuestionsAnswersTable") = dtTable
                         objBulkLoadQAs.LoadQuestionsFromXLSandXLSX(fileLocation, excel_connection_string)
                         objBulkLoadQAs.LoadQuestionsFromXLSandXLSX1(fileLocation, excel_connection_string)
@@ -355,7 +355,7 @@ Public Class QuestionBankController
                         'connection String for xlsx file format.
                         excel_connection_string = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & fileLocation & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
                         'Even though the purpose is to save into Questions and Answers, convert Excel to Datatable then reformat here so that the user can see it and select appropriate format before uploading
-                        Dim dtTable As DataTable = Utility.ConvertXSLXtoDataTable(fileLocation, excel_connection_string)
+                        Dim dtTable As DataTable = Utility.ConvertXLSXtoDataTable(fileLocation, excel_connection_string)
                         ViewBag.Data = dtTable
                         objBulkLoadQAs.LoadQuestionsFromXLSandXLSX1(fileLocation, excel_connection_string)
                     End If

@@ -262,7 +262,7 @@ Public Class TeachersStudentsController
                         objStudentData.LoadStudentsFromXLSandXLSX(strFilename, conString)
                     ElseIf fileExtension.Trim = ".xlsx" Then
                         conString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & strFilename & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
-                        Dim dt As DataTable = Utility.ConvertXSLXtoDataTable(strFilename, conString)
+                        Dim dt As DataTable = Utility.ConvertXLSXtoDataTable(strFilename, conString)
                         ViewBag.Data = dt
                         objStudentData.LoadStudentsFromXLSandXLSX(strFilename, conString)
                     End If
