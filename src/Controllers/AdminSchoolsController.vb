@@ -97,10 +97,10 @@ Public Class AdminSchoolsController
                         ViewBag.Data = dt
                     ElseIf extension.Trim() = ".xls" Then    'Connection String to Excel Workbook
 
-                        connString = Convert.ToString("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=") & path1 & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
+                        connString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & path1 & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
                         schoolsdata.LoadSchoolsFromXLSandXLSX(path1, connString)
                     ElseIf extension.Trim() = ".xlsx" Then
-                        connString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & path1 & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
+                        connString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & path1 & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
                         schoolsdata.LoadSchoolsFromXLSandXLSX(path1, connString)
                         Dim dt As DataTable = Utility.ConvertXLSXtoDataTable(path1, connString)
                         ViewBag.Data = dt
@@ -242,7 +242,7 @@ Public Class AdminSchoolsController
     Function RemoveStudent(objStudentData As StudentData) As ActionResult
         If general.AnAdminLoggedIn = True Then
             Dim studentname As String = general.GetStudentName(objStudentData.SelectedStudent)
-            Dim intStudentID As Integer = CInt(Integer.Parse(objStudentData.SelectedStudent))
+            Dim intStudentID As Integer = Integer.Parse(objStudentData.SelectedStudent)
             If intStudentID > 0 Then
                 Dim strError As String = ""
                 If objStudentData.RemoveStudentFromSystem(strError) Then

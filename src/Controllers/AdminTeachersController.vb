@@ -209,11 +209,11 @@ Namespace Controllers
                         ElseIf fileExtension.Trim = ".xls" Then
                             ' Jet 4.0 reads the older .xls format only. HDR=Yes makes the first
                             ' row the column names.
-                            connectionString = Convert.ToString("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=") & fileLocation & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
+                            connectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & fileLocation & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
                             objTeacher.LoadTeachersFromXLSandXLSX(fileLocation, connectionString)
                         ElseIf fileExtension.Trim = ".xlsx" Then
                             ' The ACE 12.0 provider is used for .xlsx, which Jet cannot open.
-                            connectionString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & fileLocation & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
+                            connectionString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & fileLocation & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
                             objTeacher.LoadTeachersFromXLSandXLSX(fileLocation, connectionString)
                             Dim dt As DataTable = Utility.ConvertXLSXtoDataTable(fileLocation, connectionString)
                             ViewBag.Data = dt

@@ -69,7 +69,7 @@ Public Class AssessmentBankController
                             sbuilder.Append(ques.QuestionID.ToString)
                             sbuilder.Append("</td>")
                             sbuilder.Append("<td>")
-                            sbuilder.Append(HttpUtility.HtmlEncode(ques.QuestionStem.ToString))
+                            sbuilder.Append(HttpUtility.HtmlEncode(ques.QuestionStem))
                             sbuilder.Append("</td>")
                             sbuilder.Append("</tr>")
                         Next

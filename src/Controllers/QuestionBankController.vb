@@ -344,7 +344,7 @@ Public Class QuestionBankController
                         ViewBag.Data = dttable
                     ElseIf fileExtension.Trim = ".xls" Then
                         'connection String for xls file format.
-                        excel_connection_string = Convert.ToString("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=") & fileLocation & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
+                        excel_connection_string = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & fileLocation & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
                         'Even though the purpose is to save into Questions and Answers, convert Excel to Datatable then reformat here so that the user can see it and select appropriate format before uploading
                         Dim dtTable As DataTable = Utility.ConvertXLSXtoDataTable(fileLocation, excel_connection_string)
                         Session("QuestionsAnswersTable") = dtTable
@@ -353,7 +353,7 @@ Public Class QuestionBankController
 
                     ElseIf fileExtension.Trim = ".xlsx" Then
                         'connection String for xlsx file format.
-                        excel_connection_string = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & fileLocation & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
+                        excel_connection_string = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & fileLocation & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
                         'Even though the purpose is to save into Questions and Answers, convert Excel to Datatable then reformat here so that the user can see it and select appropriate format before uploading
                         Dim dtTable As DataTable = Utility.ConvertXLSXtoDataTable(fileLocation, excel_connection_string)
                         ViewBag.Data = dtTable

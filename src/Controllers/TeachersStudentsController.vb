@@ -258,10 +258,10 @@ Public Class TeachersStudentsController
                         ViewBag.Data = dt
                     ElseIf fileExtension.Trim = ".xls" Then
                         'Connection String to Excel Workbook
-                        conString = Convert.ToString("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=") & strFilename & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
+                        conString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strFilename & ";Extended Properties=""Excel 8.0;HDR=Yes;IMEX=2"""
                         objStudentData.LoadStudentsFromXLSandXLSX(strFilename, conString)
                     ElseIf fileExtension.Trim = ".xlsx" Then
-                        conString = Convert.ToString("Provider=Microsoft.ACE.OLEDB.12.0;Data Source=") & strFilename & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
+                        conString = "Provider=Microsoft.ACE.OLEDB.12.0;Data Source=" & strFilename & ";Extended Properties=""Excel 12.0;HDR=Yes;IMEX=2"""
                         Dim dt As DataTable = Utility.ConvertXLSXtoDataTable(strFilename, conString)
                         ViewBag.Data = dt
                         objStudentData.LoadStudentsFromXLSandXLSX(strFilename, conString)
