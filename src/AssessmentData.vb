@@ -559,7 +559,6 @@ Public Class AssessmentData
                         .Parameters.AddWithValue("@TestID", iTestID)
                         .Parameters.AddWithValue("@AssessmentID", Me.AssessmentID)
                         .Parameters.AddWithValue("@TeacherID", Integer.Parse(HttpContext.Current.Session("LoggedInTeacherID")))
-                        Dim objResult = objCommand.ExecuteScalar
                         bFlag = (objCommand.ExecuteScalar > 0)
                     End With
                 End Using

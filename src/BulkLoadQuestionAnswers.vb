@@ -68,10 +68,7 @@ Public Class BulkLoadQuestionAnswers
     ''' list keeps whatever rows were read before the failure.
     ''' </summary>
     Sub LoadQuestionsFromXLSandXLSX(strFilePath As String, connString As String)
-        Dim lstQs As New List(Of BulkLoadQuestionAnswers)
-        Dim objQ As New BulkLoadQuestionAnswers
         Dim conn As New OleDb.OleDbConnection(connString)
-        Dim dt As New DataTable ' create new DataTable()
 
         'Fetch Data from Excel Sheet.
         Try
@@ -128,11 +125,8 @@ Public Class BulkLoadQuestionAnswers
     ''' added before a failure remain.
     ''' </summary>
     Sub LoadQuestionsFromXLSandXLSX1(strFilePath As String, connString As String)
-        Dim lstQs As New List(Of BulkLoadQuestionAnswers)
-        Dim objQ As New BulkLoadQuestionAnswers
         Dim conn As New OleDb.OleDbConnection(connString)
         Dim ds As New DataSet
-        Dim dt As New DataTable ' create new DataTable()
 
         'Fetch Data from Excel Sheet.
         Try
@@ -188,7 +182,6 @@ Public Class BulkLoadQuestionAnswers
                                 Dim rowIdx As Integer = 0
                                 ' Single quotes are doubled so a stem containing an apostrophe
                                 ' does not break the DataTable.Select filter string.
-                                Dim rowCnt = ds.Tables(0).Select("[Question Stem]='" & .QuestionStem.Replace("'", "''") & "'").Count
                                 Dim selectedRows As DataRow() = ds.Tables(0).Select("[Question Stem]='" & .QuestionStem.Replace("'", "''") & "'")
                                 For Each resultDR As DataRow In selectedRows
                                     rowIdx = rowIdx + 1

@@ -107,10 +107,7 @@ Public Class SchoolData
     Public Sub LoadSchoolsFromXLSandXLSX(ByVal strFilePath As String, ByVal connString As String)
         ' Appends one SchoolData per worksheet row to SchoolsList without clearing it, so a second
         ' call adds the rows again. Only names are filled, and every ID stays 0.
-        Dim listOfAnswers As List(Of BulkLoadQuestionAnswers) = New List(Of BulkLoadQuestionAnswers)()
-        Dim bulkLoadQuestionAnswers = New BulkLoadQuestionAnswers()
         Dim oledbConn As OleDbConnection = New OleDbConnection(connString)
-        Dim ds As DataTable = New DataTable()
         Try
 
             Using connA As OleDbConnection = New OleDbConnection(connString)

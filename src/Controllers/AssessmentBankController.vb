@@ -26,17 +26,15 @@ Public Class AssessmentBankController
 
                     Return View(objAssessmentDataList)
                 Else
-                    Dim info1 As String = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
+                    TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
                         these first is required before using 'Assessment Bank' section.  Please click on 'Edit Profile' link on the right side menu
                         to set these things"
-                    TempData("StatusMessage") = info1
                     Return RedirectToAction("Index", "Welcome")
                 End If
             Catch ex As Exception
-                Dim info1 As String = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
+                TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
                         these first is required before using 'Assessment Bank' section.  Please click on 'Edit Profile' link on the right side menu
                         to set these things"
-                TempData("StatusMessage") = info1
                 Return RedirectToAction("Index", "Welcome")
             End Try
         Else

@@ -9,11 +9,9 @@ Public Class AssessmentBoxController
         If ATeacherLoggedIn() = True Then
             Session("menuarea") = "courses"
             Dim objAssessment As New AssessmentData
-            Dim lstAssessments As New List(Of AssessmentData)
             objAssessment.TeacherID = Session("LoggedinTeacherID")
             objAssessment.LoadAssessments()
-            lstAssessments = objAssessment.AssessmentsList
-            Return View(lstAssessments)
+            Return View(objAssessment.AssessmentsList)
         Else
             Return RedirectToAction("Index", "Home")
         End If

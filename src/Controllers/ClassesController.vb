@@ -13,17 +13,15 @@ Public Class ClassesController
                 If Int32.Parse(Session("CurrentClassID")) > 0 AndAlso Int32.Parse(Session("CurrentSubjectID")) > 0 AndAlso Int32.Parse(Session("SchoolID")) > 0 AndAlso Int32.Parse(Session("GradeLevelID")) > 0 Then
                     Return View()
                 Else
-                    Dim strMessage As String = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
+                    TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
                         these first is required before using 'CLASSES' section.  Please click on 'Edit Profile' link on the right side menu
                         to set these things"
-                    TempData("StatusMessage") = strMessage
                     Return RedirectToAction("Index", "Welcome")
                 End If
             Catch ex As Exception
-                Dim strMessage As String = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
+                TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
                         these first is required before using 'CLASSES' section.  Please click on 'Edit Profile' link on the right side menu
                         to set these things"
-                TempData("StatusMessage") = strMessage
                 Return RedirectToAction("Index", "Welcome")
             End Try
         Else

@@ -36,7 +36,6 @@ Public Class QuestionBankController
                     If TempData("FilteredQList") Is Nothing Then
                         'Default list load and Refresh page call this branch
                         Dim objQuestions As New QuestionData
-                        Dim lstQuestions As New List(Of QuestionData)
                         With objQuestions
                             .TeacherID = Session("LoggedinTeacherID")
                             'Yea, we got the question count also even for the total list
@@ -54,17 +53,15 @@ Public Class QuestionBankController
                         Return View(lstQuestions)
                     End If
                 Else
-                    Dim SS = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
+                    TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
                         these first is required before using 'Question Bank' section.  Please click on 'Edit Profile' link on the right side menu
                         to set these things"
-                    TempData("StatusMessage") = SS
                     Return RedirectToAction("Index", "Welcome")
                 End If
             Catch ex As Exception
-                Dim SS = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
+                TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
                         these first is required before using 'Question Bank' section.  Please click on 'Edit Profile' link on the right side menu
                         to set these things"
-                TempData("StatusMessage") = SS
                 Return RedirectToAction("Index", "Welcome")
             End Try
         Else
@@ -76,7 +73,6 @@ Public Class QuestionBankController
     <HttpPost>
     Function Index(lstQAs As QuestionData, button As String) As ActionResult
         Dim objQuestions As New QuestionData
-        Dim lstQuestions As New List(Of QuestionData)
         With objQuestions
             .TeacherID = Session("LoggedinTeacherID")
             'Yea, we got the question count also even for the total list

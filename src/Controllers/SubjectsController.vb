@@ -12,13 +12,11 @@ Namespace Controllers
                     If Integer.Parse(Session("CurrentClassID")) > 0 AndAlso Integer.Parse(Session("CurrentSubjectID")) > 0 AndAlso Integer.Parse(Session("SchoolID")) > 0 AndAlso Integer.Parse(Session("GradeLevelID")) > 0 Then
                         Return View()
                     Else
-                        Dim strMessage As String = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting " & vbCrLf & "                        these first is required before using 'SUBJECTS' section.  Please click on 'Edit Profile' link on the right side menu" & vbCrLf & "                        to set these things"
-                        TempData("StatusMessage") = strMessage
+                        TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting " & vbCrLf & "                        these first is required before using 'SUBJECTS' section.  Please click on 'Edit Profile' link on the right side menu" & vbCrLf & "                        to set these things"
                         Return RedirectToAction("Index", "Welcome")
                     End If
                 Catch ex As Exception
-                    Dim strMessage As String = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting " & vbCrLf & "                        these first is required before using 'SUBJECTS' section.  Please click on 'Edit Profile' link on the right side menu" & vbCrLf & "                        to set these things"
-                    TempData("StatusMessage") = strMessage
+                    TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting " & vbCrLf & "                        these first is required before using 'SUBJECTS' section.  Please click on 'Edit Profile' link on the right side menu" & vbCrLf & "                        to set these things"
                     Return RedirectToAction("Index", "Welcome")
                 End Try
 
@@ -51,7 +49,7 @@ Namespace Controllers
                 objViewData.LoadTaughtClassesList()
 
                 objViewData.LoadSubjectsForClass(CInt(objSubjectsData.SelectedClass))
-                Dim strClass, strsubject, strMessage As String
+                Dim strClass, strsubject As String
                 strsubject = objSubjectsData.SelectedSubject
                 strClass = objSubjectsData.SelectedClass
                 Dim tempErrormessage As String = ""

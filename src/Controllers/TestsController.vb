@@ -15,17 +15,15 @@ Public Class TestsController
                 If Int32.Parse(Session("CurrentClassID")) > 0 AndAlso Int32.Parse(Session("CurrentSubjectID")) > 0 AndAlso Int32.Parse(Session("SchoolID")) > 0 AndAlso Int32.Parse(Session("GradeLevelID")) > 0 Then
                     Return View()
                 Else
-                    Dim statusmessage As String = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
+                    TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
                         these first is required before using 'TESTS' section.  Please click on 'Edit Profile' link on the right side menu
                         to set these things"
-                    TempData("StatusMessage") = statusmessage
                     Return RedirectToAction("Index", "Welcome")
                 End If
             Catch ex As Exception
-                Dim statusmessage As String = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
+                TempData("StatusMessage") = "It looks like you have not yet set current class, current subject, school and/or grade level.  Setting 
                         these first is required before using 'TESTS' section.  Please click on 'Edit Profile' link on the right side menu
                         to set these things"
-                TempData("StatusMessage") = statusmessage
                 Return RedirectToAction("Index", "Welcome")
             End Try
 
