@@ -10,7 +10,7 @@ Imports System.Configuration
 ''' person: TEACHER, STUDENT, ADMIN, or ERROR when no row matched.
 ''' </summary>
 Public Class ProfileData
-    Public Property GradeLevelname1 As String
+    Public Property GradeLevelname As String
     Public Property Successmessage As String
     Public Property Errormessage As String
     Public Property StudentID As Integer
@@ -37,9 +37,9 @@ Public Class ProfileData
     Public Property EnrolledClassesList As List(Of ClassData)
     Public Property EnrolledCoursesList As List(Of CourseData)
     Public Property TeachingClassesList1 As New List(Of SelectListItem)
-    Public Property TeachingSubjectsList1 As New List(Of SelectListItem)
-    Public Property TeachingGradeLevelsList1 As New List(Of SelectListItem)
-    Public Property TeachingSchoolsList1 As New List(Of SelectListItem)
+    Public Property TeachingSubjectsList As New List(Of SelectListItem)
+    Public Property TeachingGradeLevelsList As New List(Of SelectListItem)
+    Public Property TeachingSchoolsList As New List(Of SelectListItem)
     Public Property TeachingClassesList As List(Of ClassData)
     Public Property TeachingCoursesList1 As New List(Of CourseData)
     Public Property GradeLevelsList As New List(Of SelectListItem)
@@ -107,9 +107,9 @@ Public Class ProfileData
                         Else
                             GradeLevelID = Integer.Parse(reader("GradeLevelID"))
                             ' The grade level name is only looked up when an id is present.
-                            ' With no grade level, GradeLevelname1 keeps whatever it held
+                            ' With no grade level, GradeLevelname keeps whatever it held
                             ' before.
-                            GradeLevelname1 = general.GetGradeLevelname(GradeLevelID)
+                            GradeLevelname = general.GetGradeLevelname(GradeLevelID)
                         End If
                         Status = "TEACHER"
                     Else
@@ -160,7 +160,7 @@ Public Class ProfileData
                             GradeLevelID = 0
                         Else
                             GradeLevelID = Integer.Parse(reader("GradeLevelID"))
-                            GradeLevelname1 = general.GetGradeLevelname(GradeLevelID)
+                            GradeLevelname = general.GetGradeLevelname(GradeLevelID)
                         End If
                         Status = "STUDENT"
                     Else
@@ -233,7 +233,7 @@ Public Class ProfileData
             End Using
         End Using
     End Sub
-    Public Sub LoadTeachingGradeLevelsList1()
+    Public Sub LoadTeachingGradeLevelsList()
         Dim str As String
         Dim connecstr = ConfigurationManager.ConnectionStrings("myConnectionString").ConnectionString
         Using conn As New SqlConnection(connecstr)
@@ -254,7 +254,7 @@ Public Class ProfileData
                     ' The list gets zero or one item.
                     If reader.Read() Then
                         hasRows = True
-                        TeachingGradeLevelsList1.Add(New SelectListItem With {
+                        TeachingGradeLevelsList.Add(New SelectListItem With {
                         .Text = reader("GradeLevelname").ToString,
                         .Value = reader("GradeLevelID").ToString
                     })
