@@ -57,8 +57,8 @@ Public Class CourseData
                     End With
                     cmd.ExecuteNonQuery()
                     Successmessage = "Course has been added successfully"
-                    Using connection2 As New SqlClient.SqlCommand
-                        With connection2
+                    Using cmdIdentity As New SqlClient.SqlCommand
+                        With cmdIdentity
                             .Connection = connection
                             .CommandText = "SELECT @@Identity"
                             CourseID = .ExecuteScalar
@@ -613,13 +613,13 @@ Public Class CourseData
                         .Parameters.AddWithValue("@CourseID", CourseID)
                         Using DR As SqlClient.SqlDataReader = cmd.ExecuteReader
                             While DR.Read
-                                Dim sub1 As New StudentData
-                                With sub1
+                                Dim student As New StudentData
+                                With student
                                     .StudentID = CInt(DR("StudentID"))
                                     .Firstname = DR("Firstname")
                                     .Lastname = DR("Lastname")
                                 End With
-                                studentsList.Add(sub1)
+                                studentsList.Add(student)
                             End While
                         End Using
                     End With

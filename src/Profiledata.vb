@@ -354,10 +354,10 @@ Public Class ProfileData
         Dim plst As List(Of ClassData)
         plst = myTeacherData.GetTeachingClasses
         Dim selitem As SelectListItem
-        For Each mylst In plst
+        For Each myClassData In plst
             selitem = New SelectListItem
-            selitem.Text = mylst.Classname
-            selitem.Value = mylst.ClassID
+            selitem.Text = myClassData.Classname
+            selitem.Value = myClassData.ClassID
             TeachingClassesList1.Add(selitem)
         Next
     End Sub
@@ -373,10 +373,10 @@ Public Class ProfileData
         myteachData.LoadCoursesTaughtByTeacher()
         plst = myteachData.lstCoursesTaught
         Dim selitem As SelectListItem
-        For Each mylst In plst
+        For Each myCourseData In plst
             selitem = New SelectListItem
-            selitem.Text = mylst.Classname
-            selitem.Value = mylst.CourseID
+            selitem.Text = myCourseData.Classname
+            selitem.Value = myCourseData.CourseID
             TeachingCoursesList.Add(selitem)
         Next
         myteachData = Nothing

@@ -29,12 +29,12 @@ Public Class AdminSchoolsController
     <HttpPost>
     Function UploadSchools(lstSchools As List(Of SchoolData)) As ActionResult
         If Session("SchoolsList") IsNot Nothing Then
-            Dim QuestionsList As List(Of SchoolData) = DirectCast(Session("SchoolsList"), List(Of SchoolData))
+            Dim lstSchoolsList As List(Of SchoolData) = DirectCast(Session("SchoolsList"), List(Of SchoolData))
 
-            If QuestionsList.Count > 0 Then
-                Dim outputs(QuestionsList.Count) As String
+            If lstSchoolsList.Count > 0 Then
+                Dim outputs(lstSchoolsList.Count) As String
                 Dim i As Integer = 0
-                For Each school In QuestionsList
+                For Each school In lstSchoolsList
                     school.SaveSchoolInfo()
                     If Not String.IsNullOrEmpty(school.Successmessage) Then
                         outputs(i) = school.Successmessage
@@ -262,9 +262,9 @@ Public Class AdminSchoolsController
 
     Function EditStudent() As ActionResult
         If general.AnAdminLoggedIn = True Then
-            Dim objSYUserData As StudentData = New StudentData()
-            objSYUserData.LoadStudentsList()
-            Return View(objSYUserData)
+            Dim objStudentData As StudentData = New StudentData()
+            objStudentData.LoadStudentsList()
+            Return View(objStudentData)
         Else
             'Direct to admin login page
             ViewBag.LoginPageHeader = "The admin area of the site needs you to have admin priveleges.  Please log in as admin"

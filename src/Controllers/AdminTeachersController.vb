@@ -45,16 +45,16 @@ Namespace Controllers
                     ' the last one stays Nothing.
                     Dim strOutput(lstTeachers.Count) As String
                     Dim i As Integer = 0
-                    For Each bData As TeacherData In lstTeachers
-                        bData.CreateTeacherAccount()
+                    For Each objTeacher As TeacherData In lstTeachers
+                        objTeacher.CreateTeacherAccount()
                         ' One line per teacher, in list order. A success message wins over an
                         ' error message when both are set.
-                        If Not String.IsNullOrEmpty(bData.Successmessage) Then
-                            strOutput(i) = bData.Successmessage
+                        If Not String.IsNullOrEmpty(objTeacher.Successmessage) Then
+                            strOutput(i) = objTeacher.Successmessage
                         Else
-                            strOutput(i) = bData.Errormessage
+                            strOutput(i) = objTeacher.Errormessage
                         End If
-                        bData = Nothing
+                        objTeacher = Nothing
                         i += 1
                     Next
                     ViewBag.output = strOutput

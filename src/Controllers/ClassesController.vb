@@ -45,10 +45,10 @@ Public Class ClassesController
             objClassData.LoadClassesList()
 
             If IsNumeric(objClassData.NumCreditHrs) Then
-                Dim intClassID As String = objClassData.SelectedClass
+                Dim strClassID As String = objClassData.SelectedClass
                 Dim strMessage As String = ""
                 If objClassData.CreateClass(strMessage) Then
-                    ViewBag.StatusMessage = $"Successfully ADDED '{GetClassName(intClassID)}' CLASS to {GetTeacherName()}'s list of CLASSES"
+                    ViewBag.StatusMessage = $"Successfully ADDED '{GetClassName(strClassID)}' CLASS to {GetTeacherName()}'s list of CLASSES"
                 Else
                     ViewBag.StatusMessage = strMessage
 
@@ -78,12 +78,12 @@ Public Class ClassesController
         If ATeacherLoggedIn() Then
 
             If IsNumeric(objClassData.NumCreditHrs) Then
-                Dim intClassID As String = objClassData.SelectedClass
-                Dim intsubjectscount As Integer = CountSubjectsForClass(Int32.Parse(intClassID))
+                Dim strClassID As String = objClassData.SelectedClass
+                Dim intsubjectscount As Integer = CountSubjectsForClass(Int32.Parse(strClassID))
                 If intsubjectscount = 0 Then
                     Dim strMessage As String = ""
                     If objClassData.RemoveClass(strMessage) Then
-                        ViewBag.StatusMessage = $"Successfully REMOVED '{GetClassName(intClassID)}' CLASS FROM {GetTeacherName()}'s list of CLASSES"
+                        ViewBag.StatusMessage = $"Successfully REMOVED '{GetClassName(strClassID)}' CLASS FROM {GetTeacherName()}'s list of CLASSES"
                     Else
                         ViewBag.StatusMessage = strMessage
 

@@ -202,7 +202,7 @@ Public Class QuestionBankController
     <HttpPost>
     Function CreateQuestion(objQuestionData As QuestionData) As ActionResult
         If ATeacherLoggedIn() Then
-            Dim SS As String = ""
+            Dim strStatusMessage As String = ""
             Dim objTeacherData As New TeacherData With {.TeacherID = Session("LoggedinTeacherID")}
             objTeacherData.LoadTeacherInfo()
             If objQuestionData.AddQuestion(objTeacherData) Then
@@ -211,7 +211,7 @@ Public Class QuestionBankController
                 general.LoadQuestionBankLists(objQuestionData)
                 Return RedirectToAction("Index")
             Else
-                ViewBag.StatusMessage = SS
+                ViewBag.StatusMessage = strStatusMessage
                 general.LoadQuestionBankLists(objQuestionData)
                 Return View(objQuestionData)
             End If

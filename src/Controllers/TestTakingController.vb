@@ -87,8 +87,8 @@ Public Class TestTakingController
             Session("qEnd") = 10
             If Not TempData("TestQAData") Is Nothing Then
                 If TypeOf TempData("TestQAData") Is TestQAData Then
-                    Dim ThisData As TestQAData = TempData("TestQAData")
-                    With ThisData
+                    Dim objTestQAData As TestQAData = TempData("TestQAData")
+                    With objTestQAData
 
                         .TestID = .SelectedTest
                         .AssessmentID = .SelectedAssessment
@@ -105,8 +105,8 @@ Public Class TestTakingController
                     End With
                     Session("CurrentS") = Session("qStart")
                     Session("CurrentE") = Session("qEnd")
-                    Session("TestQAData") = ThisData
-                    Return View("TestPage", ThisData)
+                    Session("TestQAData") = objTestQAData
+                    Return View("TestPage", objTestQAData)
                 Else
                     Return RedirectToAction("Preliminaries")
                 End If

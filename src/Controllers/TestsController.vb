@@ -37,16 +37,16 @@ Public Class TestsController
         If general.ATeacherLoggedIn() Then
             Session("menuarea") = "tests"
 
-            Dim TestData As New TestData
+            Dim objTestData As New TestData
 
             Dim objAssessmentData As New AssessmentData
             objAssessmentData.TeacherID = Session("LoggedinTeacherID")
             objAssessmentData.LoadAllAvailableAssessmentsDDL()
 
-            TestData.ListofAssessmentsDDL = objAssessmentData.ListofAssessmentsDDL
+            objTestData.ListofAssessmentsDDL = objAssessmentData.ListofAssessmentsDDL
 
 
-            Return View(TestData)
+            Return View(objTestData)
         Else
             Return RedirectToAction("Index", "Home")
         End If
@@ -202,8 +202,8 @@ Public Class TestsController
     Private Function ReturnTestCode() As Integer
         ' Initiate the random number generator
         Dim randomBytes(3) As Byte
-        Using randomTestcode As RandomNumberGenerator = RandomNumberGenerator.Create()
-            randomTestcode.GetBytes(randomBytes)
+        Using objRandomGenerator As RandomNumberGenerator = RandomNumberGenerator.Create()
+            objRandomGenerator.GetBytes(randomBytes)
         End Using
 
         Dim strTestCode As String = (CInt(BitConverter.ToUInt32(randomBytes, 0) Mod 999999999UI) + 1).ToString("000000000")
@@ -248,9 +248,9 @@ Public Class TestsController
                 If .ListofAssessments.Count > 0 Then
                     bIsValidtoAssign = True
 
-                    For Each tst As AssessmentData In .ListofAssessments
-                        tst.LoadQuestionsList()
-                        If tst.ListofQuestions.Count = 0 Then
+                    For Each objAssessment As AssessmentData In .ListofAssessments
+                        objAssessment.LoadQuestionsList()
+                        If objAssessment.ListofQuestions.Count = 0 Then
                             bIsValidtoAssign = False
                             objTestData.Errormessage = "One of the assessments in this test is blank.  Please make sure there are questions added to that assessment"
                             Exit For
