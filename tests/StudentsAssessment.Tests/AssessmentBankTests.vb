@@ -1,5 +1,5 @@
 ''' <summary>
-''' The assessment bank (issue 11 jobs 9-14) and adding an assessment to a test (issue 12 job 2),
+''' The assessment bank and adding an assessment to a test,
 ''' each as a teacher whose profile is set.
 ''' </summary>
 Public Class AssessmentBankTests

@@ -1,6 +1,6 @@
 Imports System.Net
 
-''' <summary>The question bank (issue 11, jobs 1-8), as a teacher whose profile is set uses it.</summary>
+''' <summary>The question bank, as a teacher whose profile is set uses it.</summary>
 Public Class QuestionBankTests
     ''' <summary>(QuestionID, stem) of each row of a bank list page.</summary>
     Private Shared Function Rows(page As String) As List(Of (Integer, String))

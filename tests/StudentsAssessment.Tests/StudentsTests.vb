@@ -1,6 +1,6 @@
 ''' <summary>
 ''' A teacher's students (TeachersStudents) and the student's own profile and courses (Students,
-''' StudentsCourses): issue 10, teacher jobs 7-11 and student jobs 12-16.
+''' StudentsCourses).
 ''' </summary>
 Public Class StudentsTests
     Private Shared ReadOnly Today As String = Date.Today.ToString("yyyy-MM-dd")

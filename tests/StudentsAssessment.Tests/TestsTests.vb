@@ -1,5 +1,5 @@
 ''' <summary>
-''' Tests (issue 12, all jobs but 2): a teacher creates a test, generates its code, assigns, edits, removes
+''' Tests: a teacher creates a test, generates its code, assigns, edits, removes
 ''' and reviews tests; a student takes a test, pages through its questions and leaves.
 ''' </summary>
 Public Class TestsTests
