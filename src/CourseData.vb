@@ -115,12 +115,12 @@ Public Class CourseData
                         .Parameters.AddWithValue("@TeacherID", TeacherID)
                         .Parameters.AddWithValue("@CurrentSubjectID", Subjects.SelectedSubject)
                         'get classID for subjects
-                        Dim sub1 As New SubjectsData
-                        With sub1
+                        Dim subject As New SubjectsData
+                        With subject
                             .SubjectID = Subjects.SelectedSubject
                             .GetClassIDForSubjectID()
                         End With
-                        .Parameters.AddWithValue("@CurrentClassID", sub1.ClassID)
+                        .Parameters.AddWithValue("@CurrentClassID", subject.ClassID)
 
                     End With
                     cmd.ExecuteNonQuery()
@@ -507,12 +507,12 @@ Public Class CourseData
                         .CommandText = query
                         .Parameters.AddWithValue("@TeacherID", Integer.Parse(HttpContext.Current.Session("LoggedInTeacherID")))
                         Using DR As SqlClient.SqlDataReader = cmd.ExecuteReader
-                            Dim sub1 As New SubjectsData
-                            With sub1
+                            Dim subject As New SubjectsData
+                            With subject
                                 While DR.Read
                                     .SubjectID = CInt(DR("SubjectID"))
                                     .Subjectname = DR("Subjectname")
-                                    lstSubjectsForDDL.Add(New SelectListItem With {.Text = sub1.Subjectname, .Value = sub1.SubjectID})
+                                    lstSubjectsForDDL.Add(New SelectListItem With {.Text = subject.Subjectname, .Value = subject.SubjectID})
                                 End While
                             End With
                         End Using
@@ -539,13 +539,13 @@ Public Class CourseData
                         .CommandText = query
                         .Parameters.AddWithValue("@CourseID", CourseID)
                         Using DR As SqlClient.SqlDataReader = cmd.ExecuteReader
-                            Dim sub1 As New SubjectsData
-                            With sub1
+                            Dim subject As New SubjectsData
+                            With subject
 
                                 While DR.Read
                                     .SubjectID = CInt(DR("SubjectID"))
                                     .Subjectname = DR("Subjectname")
-                                    Me.Subjects = sub1
+                                    Me.Subjects = subject
                                 End While
                             End With
                         End Using
@@ -573,14 +573,14 @@ Public Class CourseData
                         .Parameters.AddWithValue("@CourseID", CourseID)
                         Using DR As SqlClient.SqlDataReader = cmd.ExecuteReader
                             While DR.Read
-                                Dim sub1 As New SubjectsData
-                                With sub1
+                                Dim subject As New SubjectsData
+                                With subject
                                     .SubjectID = CInt(DR("SubjectID"))
                                     .Subjectname = DR("Subjectname")
                                     .ClassID = Integer.Parse(DR("ClassID"))
                                     .Classname = GetClassName(.ClassID)
                                 End With
-                                lstTaughtSubjects.Add(sub1)
+                                lstTaughtSubjects.Add(subject)
                             End While
                         End Using
                     End With
